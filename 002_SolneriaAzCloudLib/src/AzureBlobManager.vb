@@ -20,6 +20,13 @@ Public Class BlockBlobInfo
     '=================================================================================================================================================================
 End Class
 ''' <summary>
+''' What DirList returns for each blob: its name in the container, or its full URI.
+''' </summary>
+Public Enum BlobNameTypes
+    BlobName
+    URI
+End Enum
+''' <summary>
 ''' Pairs a caught exception with a category that picks the message text.
 ''' </summary>
 Public Class AzCloudLibException
