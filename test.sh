@@ -13,13 +13,16 @@ fi
 
 dotnet build Solneria.slnx -nologo -v q -clp:ErrorsOnly || exit 1
 
-# Azurite's blob server on 127.0.0.1:10000, in a temporary folder, stopped by its own process id.
-AZDIR=$(mktemp -d)
-.tools/node_modules/.bin/azurite-blob --location "$AZDIR" --blobHost 127.0.0.1 --blobPort 10000 \
-  --skipApiVersionCheck --loose --silent >"$AZDIR.log" 2>&1 &
-AZPID=$!
-trap 'kill $AZPID 2>/dev/null; wait $AZPID 2>/dev/null; rm -rf "$AZDIR" "$AZDIR.log"' EXIT
-for i in $(seq 1 100); do (echo >/dev/tcp/127.0.0.1/10000) 2>/dev/null && break; sleep 0.2; done
+# Azurite's blob server on 127.0.0.1:10000, in a temporary folder, stopped by its own process id
+# (one already listening there is used as it is).
+if ! (echo >/dev/tcp/127.0.0.1/10000) 2>/dev/null; then
+  AZDIR=$(mktemp -d)
+  .tools/node_modules/.bin/azurite-blob --location "$AZDIR" --blobHost 127.0.0.1 --blobPort 10000 \
+    --skipApiVersionCheck --loose --silent >"$AZDIR.log" 2>&1 &
+  AZPID=$!
+  trap 'kill $AZPID 2>/dev/null; wait $AZPID 2>/dev/null; rm -rf "$AZDIR" "$AZDIR.log"' EXIT
+  for i in $(seq 1 100); do (echo >/dev/tcp/127.0.0.1/10000) 2>/dev/null && break; sleep 0.2; done
+fi
 
 # Mono reads Windows paths; the stand-ins in stubs/ (explorer.exe) come first on PATH.
 export MONO_IOMAP=all PATH="$ROOT/stubs:$PATH"
