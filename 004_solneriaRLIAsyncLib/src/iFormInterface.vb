@@ -70,7 +70,7 @@ Public Module iFormInterface
                 .FormBorderStyle = FormBorderStyle.FixedDialog
                 .MinimizeBox = False
                 .MaximizeBox = False
-                ' With no title-bar buttons, Continue is the on-form way to close.
+                ' With no title-bar buttons, Continue (shown at the end) is the on-form way to close.
                 .ControlBox = False
             End With
 
@@ -146,6 +146,7 @@ Public Module iFormInterface
 
             m_lblResults.Text = "Finished after " & sw.Elapsed().TotalSeconds & "seconds"
             m_lblResults.Show()
+            m_cmdOK.Show()
         End Function
 
         ''' <summary>

@@ -38,12 +38,12 @@ Public Class LocalFileInfo
             ' drops the backslash after the root, so the root must be given without a trailing
             ' backslash.
             cloudFilepath = pv_LocalFilepath.Replace(pv_LocalNonCloudRootPath, "").Remove(0, 1)
-            cloudContainerName = cloudFilepath.xBefore("\", True)
+            cloudContainerName = cloudFilepath.xBefore(IO.Path.DirectorySeparatorChar, True)
             ' Skips the container name and the one separator character after it, so "docs\a\b.txt"
             ' becomes "a\b.txt". Remove throws when nothing follows the container name.
             cloudFilepath = cloudFilepath.Substring(cloudContainerName.Length).Remove(0, 1)
             ' Blob paths use forward slashes, so "a\b.txt" becomes "a/b.txt".
-            cloudFilepath = cloudFilepath.Replace("\", "/")
+            cloudFilepath = cloudFilepath.Replace(IO.Path.DirectorySeparatorChar, "/")
             retCFI = New CloudFileInfo(cloudContainerName, cloudFilepath)
 
         Catch ex As Exception
