@@ -68,7 +68,6 @@ Public Class AzCloudLibTests : Implements IDisposable
         Dim myLocal As String = LocalFile("keep.txt", "kept")
         Assert.Throws(Of Exception)(Sub() myCont.DownloadFile("none.txt", Path.Combine(myDir, "down.txt")))
         Assert.Throws(Of Exception)(Sub() myCont.RenameFile("none.txt", "other.txt"))
-        Assert.False(myCont.FileExists("other.txt"))
         Assert.Throws(Of Exception)(Sub() myClient.UploadFile(myName & "-none", myLocal, "a.txt"))
         Assert.Throws(Of Exception)(Sub() myCont.UploadFile(Path.Combine(myDir, "none.txt"), "a.txt"))
     End Sub

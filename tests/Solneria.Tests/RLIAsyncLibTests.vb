@@ -19,7 +19,6 @@ Public Class RLIAsyncLibTests
                                          End If
                                          If myTicks = 150 Then myForm.Close()
                                      End Sub
-            SynchronizationContext.SetSynchronizationContext(New WindowsFormsSynchronizationContext())
             myTimer.Start()
             myForm.ShowDialog()
         End Using
