@@ -26,7 +26,7 @@ Public Class CGeneric(Of T As Class)
 
     Try
 
-      lv_CGeneric = New CGeneric(Of T)()
+      lv_CGeneric = CType(Activator.CreateInstance(GetType(T)), CGeneric(Of T))
       lv_CGeneric.LoadFromXmlFilepath(pv_XmlFilepath)
 
     Catch ex As System.Exception
@@ -43,7 +43,7 @@ Public Class CGeneric(Of T As Class)
 
     Try
 
-      lv_CGeneric = New CGeneric(Of T)()
+      lv_CGeneric = CType(Activator.CreateInstance(GetType(T)), CGeneric(Of T))
       lv_CGeneric.LoadFromCmdLineArgs(pv_CmdLineArgs)
 
     Catch ex As System.Exception

@@ -458,7 +458,7 @@ Public Module ExtensionLib
     Dim strRetVal As String = Nothing
 
     Try
-      strRetVal = String.Format("{0:00}:{1:00}:{2:00}.{3:00}", pv_Timespan.Hours, pv_Timespan.Minutes, pv_Timespan.Seconds, pv_Timespan.Milliseconds / 10)
+      strRetVal = String.Format("{0:00}:{1:00}:{2:00}.{3:00}", pv_Timespan.Hours, pv_Timespan.Minutes, pv_Timespan.Seconds, pv_Timespan.Milliseconds \ 10)
     Catch ex As Exception
       Throw New Exception(xGetExceptionInfo(ex))
     End Try
@@ -512,7 +512,7 @@ Public Module ExtensionLib
     Dim dt As DataTable
     Try
       For Each dt In pv_Dataset.Tables
-        System.IO.File.AppendAllText(pv_Filepath, xLog(dt, "", False, True))
+        System.IO.File.AppendAllText(pv_Filepath, xLog(dt, "", pv_WriteSchemas, pv_WriteRows, pv_ShowRowStates))
         System.IO.File.AppendAllText(pv_Filepath, System.Environment.NewLine)
       Next
     Catch ex As Exception
