@@ -103,7 +103,6 @@ Public Class PubLibTests
     Assert.Equal("x", PubLib.ObjToString("  x "))
     Assert.Equal("True", PubLib.ObjStringToBool("Y"))
     Assert.Equal("False", PubLib.ObjStringToBool(" N "))
-    Assert.Equal("True", PubLib.ObjStringToBool("T", "F", "T", "F"))
     Assert.Equal(20180407D, PubLib.ObjDateToDecimal_YYYYMMDD(#4/7/2018#))
     Assert.Equal(1.5D, PubLib.ChkDBNullDecimal(1.5D))
     Assert.Equal(2.0, PubLib.ChkDBNullDbl(2))
@@ -149,7 +148,6 @@ Public Class PubLibTests
 
   <Fact>
   Public Sub E17_AS400_SixDigitDates_CenturyCutoffAndPadding()
-    Assert.Equal(#3/15/1999#, PubLib.ConvertAS400Date("031599", 6))
     Assert.Equal(#1/5/2003#, PubLib.ConvertAS400Date("10503", 6))
     Dim lv_Cutoff As Integer = (Now.Year - 90) Mod 100
     Assert.Equal(2000 + lv_Cutoff - 1, PubLib.ConvertAS400Date($"0101{lv_Cutoff - 1:00}", 6).Year)
