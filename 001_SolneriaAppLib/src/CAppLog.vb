@@ -621,7 +621,7 @@ Public Class CAppLog
         Try
 
             '// Get the remote storage provider.
-            itmRemoteStorageProvider = ServerOptions.GetRemoteFilesWorker(RemoteLocations.Cloud)
+            itmRemoteStorageProvider = ServerOptions.GetRemoteFilesWorker(RemoteLocations.AzCloud)
 
             '// Get the app logs filepath and the remotelog folderpath.
             Dim strLogsFilepath As String = AppLogFile.Filepath

@@ -258,7 +258,11 @@ Public Class ServerOptions
     Public Shared Function GetAzCloudConnStringSolneria() As String
         Dim strReturnValue As String = ""
         Try
-            ' The account name and key are decrypted on every call.
+            ' A connection string named AzCloudSolneria in the application's config file (for
+            ' example UseDevelopmentStorage=true) is used as it is, and nothing is decrypted.
+            Dim objSetting As System.Configuration.ConnectionStringSettings = System.Configuration.ConfigurationManager.ConnectionStrings("AzCloudSolneria")
+            If objSetting IsNot Nothing Then Return objSetting.ConnectionString
+            ' Otherwise the account name and key are decrypted on every call.
             strReturnValue = AzCloudClient.GetStorageConnString(Solneria.CryptLib.CCrypt.Decrypt(AzCloudAcctNameEnc), Solneria.CryptLib.CCrypt.Decrypt(AzCloudAcctKeyEnc))
         Catch ex As Exception
             Throw New Exception(xGetExceptionInfo(ex, ""))
