@@ -856,6 +856,9 @@ Public Class CAppLog
 
             '// Throw exception.
             Throw New Exception(ex.xGetExceptionInfo(""))
+        Finally
+            ' The worker ends with the dialog, so later messages are no longer forwarded to it.
+            pv_AppLog.AppInfo.AppBackgroundWorker = Nothing
         End Try
 
     End Sub

@@ -22,8 +22,9 @@ Public Enum IbmConnNamingTypes
 End Enum
 
 ''' <summary>
-''' One database connection (SQL Server, OLE DB or IBM i), made through DbProviderFactories by the
-''' provider's invariant name and opened on first use. Dispose closes it.
+''' One database connection (SqlClient, OleDb, or the IBM i provider that IBM i Access installs), made
+''' through DbProviderFactories by the provider's invariant name and opened on first use. Dispose
+''' closes it.
 ''' </summary>
 Public Class MyConnection
     Implements IDisposable
@@ -31,7 +32,6 @@ Public Class MyConnection
     Public ProviderMode As MyProviderModes
     Public ProviderDbType As MyProviderDbTypes
     Public Filepath As String
-    Private m_Factory As DbProviderFactory
     Private m_Conn As DbConnection
 
     ''' <summary>
@@ -39,21 +39,22 @@ Public Class MyConnection
     ''' instead of on first use.
     ''' </summary>
     Public Sub New(pv_ProviderMode As MyProviderModes, pv_ProviderDbType As MyProviderDbTypes, pv_ConnString As String, pv_Filepath As String, pv_OpenNow As Boolean)
+        Dim strInvariantName As String
         Try
             ProviderMode = pv_ProviderMode
             ProviderDbType = pv_ProviderDbType
             Filepath = pv_Filepath
             Select Case pv_ProviderMode
                 Case MyProviderModes.Sql
-                    m_Factory = DbProviderFactories.GetFactory("System.Data.SqlClient")
+                    strInvariantName = "System.Data.SqlClient"
                 Case MyProviderModes.Oledb
-                    m_Factory = DbProviderFactories.GetFactory("System.Data.OleDb")
+                    strInvariantName = "System.Data.OleDb"
                 Case MyProviderModes.Ibm
-                    m_Factory = DbProviderFactories.GetFactory("IBM.Data.DB2.iSeries")
+                    strInvariantName = "IBM.Data.DB2.iSeries"
                 Case Else
                     Throw New ArgumentException("pv_ProviderMode is invalid.")
             End Select
-            m_Conn = m_Factory.CreateConnection()
+            m_Conn = DbProviderFactories.GetFactory(strInvariantName).CreateConnection()
             m_Conn.ConnectionString = pv_ConnString
             If pv_OpenNow Then m_Conn.Open()
         Catch ex As Exception
