@@ -621,7 +621,7 @@ Public Class CAppLog
         Try
 
             '// Get the remote storage provider.
-            itmRemoteStorageProvider = ServerOptions.GetRemoteFilesWorker(RemoteLocations.Cloud)
+            itmRemoteStorageProvider = ServerOptions.GetRemoteFilesWorker(RemoteLocations.AzCloud)
 
             '// Get the app logs filepath and the remotelog folderpath.
             Dim strLogsFilepath As String = AppLogFile.Filepath
@@ -856,6 +856,9 @@ Public Class CAppLog
 
             '// Throw exception.
             Throw New Exception(ex.xGetExceptionInfo(""))
+        Finally
+            ' The worker ends with the dialog, so later messages are no longer forwarded to it.
+            pv_AppLog.AppInfo.AppBackgroundWorker = Nothing
         End Try
 
     End Sub
