@@ -856,6 +856,8 @@ Public Class CAppLog
 
             '// Throw exception.
             Throw New Exception(ex.xGetExceptionInfo(""))
+        Finally
+            pv_AppLog.AppInfo.AppBackgroundWorker = Nothing
         End Try
 
     End Sub
