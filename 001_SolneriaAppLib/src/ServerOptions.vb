@@ -287,7 +287,7 @@ Public Class ServerOptions
         Dim objContainer As AzCloudContainer = Nothing
         Try
             Dim objClient As AzCloudClient = GetAzCloudClientSolneria()
-            objContainer = objClient.GetContainer(AzCloudContainerExpayDb)
+            objContainer = objClient.GetContainer(pv_ContainerName)
         Catch ex As Exception
             Throw New Exception(xGetExceptionInfo(ex, ""))
         End Try
