@@ -65,6 +65,24 @@ Friend Module AppLibTestKit
         Return lv_Timer
     End Function
 
+    ''' <summary>
+    ''' Runs pv_Act with the explorer.exe stand-in of stubs/ recording into a file; returns what it recorded.
+    ''' </summary>
+    Public Function ExplorerOpened(pv_Dir As String, pv_Act As Action) As String
+        Dim lv_Log As String = Path.Combine(pv_Dir, "explorer.log")
+        Environment.SetEnvironmentVariable("EXPLORER_STANDIN_LOG", lv_Log)
+        Try
+            pv_Act()
+            For i As Integer = 1 To 200
+                If File.Exists(lv_Log) Then Exit For
+                Threading.Thread.Sleep(50)
+            Next
+            Return File.ReadAllText(lv_Log).TrimEnd()
+        Finally
+            Environment.SetEnvironmentVariable("EXPLORER_STANDIN_LOG", Nothing)
+        End Try
+    End Function
+
     Public Function Thrown(pv_Message As String) As Exception
         Try
             Throw New InvalidOperationException(pv_Message)

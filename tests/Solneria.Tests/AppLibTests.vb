@@ -82,6 +82,7 @@ Public Class AppLibTests
             lv_File.WriteLine("{0}+{1}", "b", "c")
             lv_File.Write("{plain}")
             Assert.Equal("a" & Environment.NewLine & "b+c" & Environment.NewLine & "{plain}", File.ReadAllText(lv_File.Filepath))
+            Assert.Equal(lv_File.UsersAppTempFolderpath, ExplorerOpened(lv_Dir, AddressOf lv_File.ExploreToFolder))
             Directory.Delete(lv_File.UsersAppTempFolderpath, True)
             Assert.ThrowsAny(Of Exception)(Sub() lv_File.ExploreToFolder())
         Finally

@@ -118,6 +118,7 @@ Public Class CAppLogTests
                 lv_Log.LoggingOptions.DeliveryFolderpath = Path.Combine(lv_Dir, "missing")
                 lv_Log.ExploreToDeliveryFolderpath()
                 lv_Log.LoggingOptions.DeliveryFolderpath = Path.Combine(lv_Dir, "deliver")
+                Assert.Equal(Path.Combine(lv_Dir, "deliver"), ExplorerOpened(lv_Dir, AddressOf lv_Log.ExploreToDeliveryFolderpath))
                 CAppLog.HandleStartupException("Startup App", Thrown("no config"), True)
                 CAppLog.HandleStartupException("Quiet App", Thrown("quiet"), False)
                 lv_Log.Stats.SetResult(AppLogResultTypes.Failure)
