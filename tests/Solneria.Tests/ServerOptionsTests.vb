@@ -72,6 +72,34 @@ Public Class ServerOptionsTests
         Assert.Equal("C1-Expay.mdb", ExpayFileInfo.GetExpayFilename(ExpayFileTypes.ExpayDb, "C1", "", "", RptVwrXmlFileTypes.None))
     End Sub
 
+    ''' <summary>
+    ''' L11, L12 and UnzipExpayFile are not run (hidden values); these are the parts they hand on to.
+    ''' </summary>
+    <Fact>
+    Public Sub L11_L12_L14_FollowJobs_RunnableParts()
+        Dim lv_Dir As String = NewTempDir()
+        Try
+            Dim lv_Attach As String = Path.Combine(lv_Dir, "a.txt")
+            File.WriteAllText(lv_Attach, "a")
+            Using lv_Msg As Net.Mail.MailMessage = Solneria.SmtpLib.CSmtpMail.CreatMailMsg("s", "b", "from@mail.example", "a@mail.example; ;b@mail.example", False, {lv_Attach})
+                Assert.Equal({"a@mail.example", "b@mail.example"}, lv_Msg.To.Select(Function(a) a.Address))
+                Assert.Equal(1, lv_Msg.Attachments.Count)
+            End Using
+            Assert.Contains("Data Source=x.mdb;Jet OLEDB:Database Password=pw;Mode=Share Deny None", Solneria.DbLib.MyConnection.GetConnStrOledbMSAccessMdb("x.mdb", "pw", True))
+            Dim lv_Zip As String = Path.Combine(lv_Dir, "C1-Expay-4.zip")
+            Using lv_New As New Ionic.Zip.ZipFile
+                lv_New.Password = "test pw"
+                lv_New.AddEntry("C1-Expay.mdb", "db bytes")
+                lv_New.Save(lv_Zip)
+            End Using
+            Dim lv_Out As String = Path.Combine(lv_Dir, "out")
+            Solneria.XcZipLib.CXcZip.UnZip(lv_Zip, lv_Out, "", "test pw")
+            Assert.Equal("db bytes", File.ReadAllText(Path.Combine(lv_Out, ExpayFileInfo.GetExpayFilename(ExpayFileTypes.ExpayDb, New ExpayFileInfo(lv_Zip).ClientId, "", "", RptVwrXmlFileTypes.None))))
+        Finally
+            DeleteDir(lv_Dir)
+        End Try
+    End Sub
+
     <Fact>
     Public Sub L16_AzCloudMembersAndWorker()
         Assert.Equal("UseDevelopmentStorage=true", ServerOptions.GetAzCloudConnStringSolneria())
