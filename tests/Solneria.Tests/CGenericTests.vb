@@ -14,15 +14,6 @@ Public Class TestSettings
 End Class
 
 Public Class CGenericTests
-  Private Shared Function Thrown(pv_Act As Action) As Exception
-    Try
-      pv_Act()
-    Catch ex As Exception
-      Return ex
-    End Try
-    Return Nothing
-  End Function
-
   Private Shared Sub AssertValues(pv_S As TestSettings, pv_Name As String, pv_Port As Integer, pv_Enabled As Boolean, pv_Mode As TestModes)
     Assert.Equal(pv_Name, pv_S.Name)
     Assert.Equal(pv_Port, pv_S.Port)

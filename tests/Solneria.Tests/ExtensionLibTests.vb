@@ -2,15 +2,6 @@ Imports Solneria.ExtensionLib
 Imports XL = Solneria.ExtensionLib.ExtensionLib
 
 Public Class ExtensionLibTests
-  Private Shared Function Thrown(pv_Act As Action) As Exception
-    Try
-      pv_Act()
-    Catch ex As Exception
-      Return ex
-    End Try
-    Return Nothing
-  End Function
-
   <Fact>
   Public Sub E1_ExceptionText()
     Dim lv_Ex As Exception = Thrown(Sub() Throw New Exception("outer", Thrown(Sub() ThrowBoom(1))))

@@ -19,4 +19,14 @@ Friend Module ModalHelper
     lv_Thread.IsBackground = True
     lv_Thread.Start()
   End Sub
+
+  ' The exception that pv_Act throws, or Nothing.
+  Public Function Thrown(pv_Act As Action) As Exception
+    Try
+      pv_Act()
+    Catch ex As Exception
+      Return ex
+    End Try
+    Return Nothing
+  End Function
 End Module

@@ -12,15 +12,6 @@ Public Class PubLibTests
     If Directory.Exists(m_Dir) Then Directory.Delete(m_Dir, True)
   End Sub
 
-  Private Shared Function Thrown(pv_Act As Action) As Exception
-    Try
-      pv_Act()
-    Catch ex As Exception
-      Return ex
-    End Try
-    Return Nothing
-  End Function
-
   Private Function NewFile(pv_RelPath As String, Optional pv_Text As String = "x") As String
     Dim lv_Path As String = Path.Combine(m_Dir, pv_RelPath)
     Directory.CreateDirectory(Path.GetDirectoryName(lv_Path))
