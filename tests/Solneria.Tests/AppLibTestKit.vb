@@ -83,6 +83,18 @@ Friend Module AppLibTestKit
         End Try
     End Function
 
+    ''' <summary>
+    ''' The exception that pv_Act throws, or Nothing.
+    ''' </summary>
+    Public Function Thrown(pv_Act As Action) As Exception
+        Try
+            pv_Act()
+        Catch ex As Exception
+            Return ex
+        End Try
+        Return Nothing
+    End Function
+
     Public Function Thrown(pv_Message As String) As Exception
         Try
             Throw New InvalidOperationException(pv_Message)

@@ -20,13 +20,4 @@ Friend Module ModalHelper
     lv_Thread.Start()
   End Sub
 
-  ' The exception that pv_Act throws, or Nothing.
-  Public Function Thrown(pv_Act As Action) As Exception
-    Try
-      pv_Act()
-    Catch ex As Exception
-      Return ex
-    End Try
-    Return Nothing
-  End Function
 End Module

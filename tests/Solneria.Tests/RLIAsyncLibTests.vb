@@ -54,7 +54,12 @@ Public Class RLIAsyncLibTests
         Using myAsync As New clsiFrmAsync("Working", True)
             AddHandler myAsync.iPerformLongOperation,
                 Async Sub(ct)
-                    myOutcome = Await myAsync.BeginAsyncProcess(ct, New Progress(Of Integer)(Sub(i) myReports.Add(i)))
+                    ' A Cancel that lands while the next step waits to start throws instead of returning.
+                    Try
+                        myOutcome = Await myAsync.BeginAsyncProcess(ct, New Progress(Of Integer)(Sub(i) myReports.Add(i)))
+                    Catch ex As OperationCanceledException
+                        myOutcome = "canceled"
+                    End Try
                 End Sub
             RunForm(myAsync, Function(b)
                                  If myReports.Count > 0 Then b.PerformClick()
