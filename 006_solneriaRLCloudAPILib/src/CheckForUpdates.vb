@@ -119,7 +119,7 @@ Partial Public Module RLCloudAPILib
                 Dim mylstEnabledClients As New List(Of String)
 
                 Dim myStrValue As String = ""
-                Dim myRegValueKey As Object = Db_ExpayRegistry("GetSetting", "DB PATH_Current", "")
+                Dim myRegValueKey As Object = Db_ExpayRegistry("GetSetting", "DB Path_Current", "")
                 Dim myAppendBlobRoot As String = "CurrentAppVersion"
                 Dim myManifestClients As New List(Of List(Of String))
                 Dim myManifestClients_msg As String = ""

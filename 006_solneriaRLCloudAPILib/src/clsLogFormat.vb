@@ -285,11 +285,11 @@ Partial Public Module RLCloudAPILib
                     myStringBuilder.Append(pv_Appinfo.DirectoryPath.ToString)
                     myStringBuilder.Append(myDelimiter)
 
-                    myStringBuilder.Append(CDate(pv_dtDateHeaders(0).Item("CheckDate")).ToShortDateString)
+                    myStringBuilder.Append(CDate(pv_dtDateHeaders.Rows(0).Item("CheckDate")).ToShortDateString)
                     myStringBuilder.Append(myDelimiter)
-                    myStringBuilder.Append(CDate(pv_dtDateHeaders(0).Item("PeriodEndDate")).ToShortDateString)
+                    myStringBuilder.Append(CDate(pv_dtDateHeaders.Rows(0).Item("PeriodEndDate")).ToShortDateString)
                     myStringBuilder.Append(myDelimiter)
-                    myStringBuilder.Append(CLng(pv_dtDateHeaders(0).Item("JobTicketNbr")).ToString)
+                    myStringBuilder.Append(CLng(pv_dtDateHeaders.Rows(0).Item("JobTicketNbr")).ToString)
                     myStringBuilder.Append(myDelimiter)
 
                     'send the log msg
@@ -297,6 +297,7 @@ Partial Public Module RLCloudAPILib
                     myStringBuilder.Append(myDelimiter)
                     myStringBuilder.Append(pv_strCategory)
                     myStringBuilder.Append(myDelimiter)
+                    myStringBuilder.Append(vbCrLf)
                     lstFinalLogMsg.Add(myStringBuilder.ToString)
 
                     myStringBuilder.Clear()
