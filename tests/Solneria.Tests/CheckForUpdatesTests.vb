@@ -112,4 +112,20 @@ Public Class CheckForUpdatesTests
         Assert.Contains(Path.Combine(m_Folder, "NoSuchApp.exe") & " Error- Information not found", Messages())
         Assert.False(File.Exists("C:\RLINSTALL\RLInstaller.zip"))
     End Sub
+
+    <Fact>
+    Public Sub P6_Db_ExpayRegistry_CreatesOnlyNewAndSavesOnlyExistingValues()
+        Dim myCheck As New CheckForUpdates(m_Dgv, m_Dt)
+        Using myBoxes As New MsgBoxAnswerer("OK")
+            Assert.Equal(DBNull.Value, myCheck.Db_ExpayRegistry("GetSetting", "ClientId", ""))
+            myCheck.Db_ExpayRegistry("SaveSetting", "ClientId", "C01")
+            Assert.Equal(DBNull.Value, myCheck.Db_ExpayRegistry("GetSetting", "ClientId", ""))
+            myCheck.Db_ExpayRegistry("CreateSetting", "ClientId", "C01")
+            myCheck.Db_ExpayRegistry("CreateSetting", "ClientId", "C02")
+            Assert.Equal("C01", myCheck.Db_ExpayRegistry("GetSetting", "ClientId", ""))
+            myCheck.Db_ExpayRegistry("SaveSetting", "ClientId", "C03")
+            Assert.Equal("C03", New clsUtilities().Db_ExpayRegistry("GetSetting", "ClientId", ""))
+            Assert.Equal({": Cannot find registry value key ClientId", ": Registry value key already exists ClientId"}, myBoxes.Texts)
+        End Using
+    End Sub
 End Class
