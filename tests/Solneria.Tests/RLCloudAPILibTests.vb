@@ -223,6 +223,7 @@ Public Class RLCloudAPILibTests
     Public Sub P3_Utilities_ManifestClientIdsRegistryAndCloudLog()
         Dim myUtil As New clsUtilities
         Dim myFolder As String = NewTempFolder()
+        Dim myBoxes As New MsgBoxAnswerer("OK")
         Try
             PutBlob(m_Api, "CurrentAppVersion\RLEnableExpayPlusManifest.txt", "C01,Client One" & vbCrLf & "C03,Client Three" & vbCrLf & "no comma")
             MonoLink(myFolder & "/m\RLEnableExpayPlusManifest.txt")
@@ -249,7 +250,9 @@ Public Class RLCloudAPILibTests
             File.WriteAllText(myLocal, "stale")
             Assert.Equal("Invalid file size- 5", myUtil.GetCloudLog(myBlob, myLocal))
             Assert.StartsWith("Error in GetCloudLog- ", myUtil.GetCloudLog(myBlob, Path.Combine(myFolder, "none.txt")))
+            Assert.Empty(myBoxes.Texts)
         Finally
+            myBoxes.Dispose()
             Registry.CurrentUser.DeleteSubKeyTree(RegKeyPCInput, False)
             Directory.Delete(myFolder, True)
         End Try
@@ -258,6 +261,7 @@ Public Class RLCloudAPILibTests
     <Fact>
     Public Sub P4_TraceLog_WritesAndClearsOnlyTheUsersOldLogs()
         Dim myFolder As String = Path.Combine(NewTempFolder(), "logs")
+        Dim myBoxes As New MsgBoxAnswerer("OK")
         Try
             Dim myTrace As New clsTraceLog(m_AppInfo, "Caller", "Other", myFolder)
             myTrace.OpenLog()
@@ -277,7 +281,9 @@ Public Class RLCloudAPILibTests
             Next
             myTrace.ClearLogs()
             Assert.Equal({myLog, myOldOther, myRecentMine}.OrderBy(Function(s) s), Directory.GetFiles(myFolder).OrderBy(Function(s) s))
+            Assert.Empty(myBoxes.Texts)
         Finally
+            myBoxes.Dispose()
             Directory.Delete(Path.GetDirectoryName(myFolder), True)
         End Try
     End Sub
