@@ -1,6 +1,7 @@
 Imports System.Drawing
 Imports Microsoft.Win32
 Imports solneria.RLCloudAPILib
+Imports Solneria.Tests.RLTestHelpers
 
 ' P6 under Xvfb: the control panel's grid and table, the manifests in Azurite, and the Windows paths
 ' C:\RLINSTALL and c:\RLDATA inside a temporary working folder.

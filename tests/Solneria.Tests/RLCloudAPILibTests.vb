@@ -4,13 +4,14 @@ Imports Microsoft.Win32
 Imports Solneria.AppLib
 Imports Solneria.AzCloudLib
 Imports solneria.RLCloudAPILib
+Imports Solneria.Tests.RLTestHelpers
 
 ' Helpers of the 006 tests: Azurite container, temp folders, Mono paths, message boxes.
-Friend Module RLTestHelpers
+Friend NotInheritable Class RLTestHelpers
     Friend Const RegKeyPCInput As String = "Software\VB and VBA Program Settings\PCInput"
 
     ' The container from-client that RLCloudAPILib_AppendBlob works in, made in Azurite.
-    Friend Sub EnsureContainer()
+    Friend Shared Sub EnsureContainer()
         Using myClient As New AzCloudClient(ServerOptions.GetAzCloudConnStringSolneria())
             Using myContainer As AzCloudContainer = myClient.GetContainer("from-client")
                 myContainer.CreateIfNotExists()
@@ -18,20 +19,20 @@ Friend Module RLTestHelpers
         End Using
     End Sub
 
-    Friend Function NewTempFolder() As String
+    Friend Shared Function NewTempFolder() As String
         Dim myFolder As String = Path.Combine(Path.GetTempPath(), "rl-" & Guid.NewGuid.ToString("N"))
         Directory.CreateDirectory(myFolder)
         Return myFolder
     End Function
 
-    Friend Function UniqueBlob(pv_Root As String) As String
+    Friend Shared Function UniqueBlob(pv_Root As String) As String
         Return pv_Root & "\t" & Guid.NewGuid.ToString("N") & ".log"
     End Function
 
     ' Mono 6.8 opens "C:\A\b" as C:/A/b, but File.Exists, Directory.Exists, GetFiles and File.Move's
     ' target look for one entry named "C:\A\b": a link joins the two. For a file C:/A/b points to
     ' "C:\A\b" (the code deletes that name before it writes the file); for a folder the other way.
-    Friend Sub MonoLink(pv_WinPath As String, Optional pv_IsFolder As Boolean = False)
+    Friend Shared Sub MonoLink(pv_WinPath As String, Optional pv_IsFolder As Boolean = False)
         Dim myNested As String = pv_WinPath.Replace("\", "/")
         Directory.CreateDirectory(Path.GetDirectoryName(myNested))
         If pv_IsFolder Then
@@ -41,13 +42,13 @@ Friend Module RLTestHelpers
         End If
     End Sub
 
-    Friend Sub Run(pv_Program As String, pv_Args As String)
+    Friend Shared Sub Run(pv_Program As String, pv_Args As String)
         Using myProc As Process = Process.Start(New ProcessStartInfo(pv_Program, pv_Args) With {.UseShellExecute = False})
             myProc.WaitForExit()
         End Using
     End Sub
 
-    Friend Function ReadBlob(pv_Api As RLCloudAPILib_AppendBlob, pv_Blob As String) As String
+    Friend Shared Function ReadBlob(pv_Api As RLCloudAPILib_AppendBlob, pv_Blob As String) As String
         Dim myFile As String = Path.GetTempFileName()
         Try
             pv_Api.CloudDownload(pv_Blob, myFile)
@@ -58,14 +59,14 @@ Friend Module RLTestHelpers
     End Function
 
     ' Uploads pv_Text as the blob pv_Blob, replacing one already there.
-    Friend Sub PutBlob(pv_Api As RLCloudAPILib_AppendBlob, pv_Blob As String, pv_Text As String)
+    Friend Shared Sub PutBlob(pv_Api As RLCloudAPILib_AppendBlob, pv_Blob As String, pv_Text As String)
         Dim myFile As String = Path.GetTempFileName()
         File.WriteAllText(myFile, pv_Text)
         pv_Api.CloudDelete(pv_Blob)
         pv_Api.CloudUpload(pv_Blob, myFile)
         File.Delete(myFile)
     End Sub
-End Module
+End Class
 
 ' Answers the message boxes of the code under test: a WinForms timer of the test's thread ticks in
 ' their modal loop, notes each text and presses the button named pv_Answer (OK / Cancel).
