@@ -153,7 +153,7 @@ Public Class MyConnection
     ''' </summary>
     Public Function GetOledbTableSchemaInfo(pv_TableName As String) As DataTable
         Try
-            Return CType(IDbConnection(), OleDbConnection).GetOleDbSchemaTable(OleDbSchemaGuid.Tables, New Object() {Nothing, Nothing, pv_TableName, Nothing})
+            Return GetOledbSchema(OleDbSchemaGuid.Tables, pv_TableName)
         Catch ex As Exception
             ex.Data.Add("pv_TableName", pv_TableName)
             Throw New Exception(xGetExceptionInfo(ex, ""))
@@ -165,11 +165,16 @@ Public Class MyConnection
     ''' </summary>
     Public Function GetOledbTableColumnsSchemaInfo(pv_TableName As String) As DataTable
         Try
-            Return CType(IDbConnection(), OleDbConnection).GetOleDbSchemaTable(OleDbSchemaGuid.Columns, New Object() {Nothing, Nothing, pv_TableName, Nothing})
+            Return GetOledbSchema(OleDbSchemaGuid.Columns, pv_TableName)
         Catch ex As Exception
             ex.Data.Add("pv_TableName", pv_TableName)
             Throw New Exception(xGetExceptionInfo(ex, ""))
         End Try
+    End Function
+
+    ' OLE DB schema rows of one kind (tables, columns) restricted to the table pv_TableName.
+    Private Function GetOledbSchema(pv_SchemaGuid As Guid, pv_TableName As String) As DataTable
+        Return CType(IDbConnection(), OleDbConnection).GetOleDbSchemaTable(pv_SchemaGuid, New Object() {Nothing, Nothing, pv_TableName, Nothing})
     End Function
 
     Public Sub Dispose() Implements IDisposable.Dispose

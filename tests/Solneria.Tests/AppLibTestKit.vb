@@ -2,7 +2,7 @@ Imports System.Collections
 Imports Solneria.AppLib
 
 ''' <summary>
-''' What the 001 AppLib tests share: a temp folder, an environment and app of their own, and a timer
+''' What the tests share: a temp folder, an environment and app, and a timer
 ''' that reads and closes the modal windows a call opens on the test's thread.
 ''' </summary>
 Friend Module AppLibTestKit

@@ -90,14 +90,16 @@ Public Class CGenericTests
   Public Sub E9_UserAcceptsValuesPrompt()
     Dim lv_S As New TestSettings With {.Name = "shown"}
     Dim lv_Text As String = ""
-    WhenFormOpens(Sub(f)
-                    lv_Text = f.Text
-                    f.DialogResult = DialogResult.Yes
-                  End Sub)
-    Assert.True(lv_S.UserAcceptsValuesPrompt("Accept?"))
+    Using lv_Timer As Timer = OnModal(New List(Of String), Sub(f)
+                                                             lv_Text = f.Text
+                                                             f.DialogResult = DialogResult.Yes
+                                                           End Sub)
+      Assert.True(lv_S.UserAcceptsValuesPrompt("Accept?"))
+    End Using
     Assert.Equal("Accept?", lv_Text)
-    WhenFormOpens(Sub(f) f.Close())
-    Assert.False(lv_S.UserAcceptsValuesPrompt("Accept?"))
+    Using lv_Timer As Timer = OnModal(New List(Of String))
+      Assert.False(lv_S.UserAcceptsValuesPrompt("Accept?"))
+    End Using
   End Sub
 
   <Fact>

@@ -9,7 +9,7 @@ Public Class CheckForUpdatesTests
     Implements IDisposable
     Private ReadOnly m_Api As New RLCloudAPILib_AppendBlob
     Private ReadOnly m_OldDir As String = Directory.GetCurrentDirectory()
-    Private ReadOnly m_Folder As String = NewTempFolder()
+    Private ReadOnly m_Folder As String = NewTempDir()
     Private ReadOnly m_Form As New Form
     Private ReadOnly m_Dgv As New DataGridView
     Private ReadOnly m_Dt As New DataTable

@@ -60,28 +60,17 @@ Public Class PubLibTests
   <Fact>
   Public Sub E12_FilePicker()
     Dim lv_Pick As String = NewFile("pick.txt")
-    WhenFormOpens(Sub(f) f.Controls.OfType(Of Button).First(Function(b) b.Text = "Open").PerformClick())
-    Assert.Equal(lv_Pick, PubLib.PromptUserWithFilePicker(m_Dir, "pick.txt", "Pick", "Text|*.txt"))
-    Using lv_Owner As New Form
-      WhenFormOpens(Sub(f) f.Controls.OfType(Of Button).First(Function(b) b.Text = "Cancel").PerformClick())
+    Using lv_Timer As Timer = OnModal(New List(Of String), Sub(f) f.Controls.OfType(Of Button).First(Function(b) b.Text = "Open").PerformClick())
+      Assert.Equal(lv_Pick, PubLib.PromptUserWithFilePicker(m_Dir, "pick.txt", "Pick", "Text|*.txt"))
+    End Using
+    Using lv_Owner As New Form, lv_Timer As Timer = OnModal(New List(Of String), Sub(f) f.Controls.OfType(Of Button).First(Function(b) b.Text = "Cancel").PerformClick())
       Assert.Equal("", PubLib.PromptUserWithFilePicker(m_Dir, "pick.txt", "Pick", "Text|*.txt", lv_Owner))
     End Using
   End Sub
 
   <Fact>
   Public Sub E13_ExploreToFolderpath_StartsExplorerOnTheFolder()
-    Dim lv_Log As String = Path.Combine(m_Dir, "explorer.log")
-    Environment.SetEnvironmentVariable("EXPLORER_STANDIN_LOG", lv_Log)
-    Try
-      PubLib.ExploreToFolderpath(m_Dir)
-      Dim lv_Until As Date = Now.AddSeconds(10)
-      Do Until File.Exists(lv_Log) OrElse Now > lv_Until
-        Threading.Thread.Sleep(50)
-      Loop
-      Assert.Equal(m_Dir & vbLf, File.ReadAllText(lv_Log))
-    Finally
-      Environment.SetEnvironmentVariable("EXPLORER_STANDIN_LOG", Nothing)
-    End Try
+    Assert.Equal(m_Dir, ExplorerOpened(m_Dir, Sub() PubLib.ExploreToFolderpath(m_Dir)))
     Assert.Contains("No folderpath specified.", Thrown(Sub() PubLib.ExploreToFolderpath(" ")).Message)
     Assert.Contains("Folderpath does not exist", Thrown(Sub() PubLib.ExploreToFolderpath(Path.Combine(m_Dir, "none"))).Message)
   End Sub

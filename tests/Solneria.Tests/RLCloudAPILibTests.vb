@@ -19,12 +19,6 @@ Friend NotInheritable Class RLTestHelpers
         End Using
     End Sub
 
-    Friend Shared Function NewTempFolder() As String
-        Dim myFolder As String = Path.Combine(Path.GetTempPath(), "rl-" & Guid.NewGuid.ToString("N"))
-        Directory.CreateDirectory(myFolder)
-        Return myFolder
-    End Function
-
     Friend Shared Function UniqueBlob(pv_Root As String) As String
         Return pv_Root & "\t" & Guid.NewGuid.ToString("N") & ".log"
     End Function
@@ -223,7 +217,7 @@ Public Class RLCloudAPILibTests
     <Fact>
     Public Sub P3_Utilities_ManifestClientIdsRegistryAndCloudLog()
         Dim myUtil As New clsUtilities
-        Dim myFolder As String = NewTempFolder()
+        Dim myFolder As String = NewTempDir()
         Dim myBoxes As New MsgBoxAnswerer("OK")
         Try
             PutBlob(m_Api, "CurrentAppVersion\RLEnableExpayPlusManifest.txt", "C01,Client One" & vbCrLf & "C03,Client Three" & vbCrLf & "no comma")
@@ -261,7 +255,7 @@ Public Class RLCloudAPILibTests
 
     <Fact>
     Public Sub P4_TraceLog_WritesAndClearsOnlyTheUsersOldLogs()
-        Dim myFolder As String = Path.Combine(NewTempFolder(), "logs")
+        Dim myFolder As String = Path.Combine(NewTempDir(), "logs")
         Dim myBoxes As New MsgBoxAnswerer("OK")
         Try
             Dim myTrace As New clsTraceLog(m_AppInfo, "Caller", "Other", myFolder)
