@@ -77,14 +77,15 @@ Public Module iFormInterface
             With m_frmAsync																				'Build a progress bar
                 .Controls.Add(m_ProgressBar)
             End With
+            m_myProgress = New Progress(Of Integer)(AddressOf ReportProgress)
             With m_ProgressBar
                 ' 400 - 50 gives a 350-pixel bar.
                 .Width = m_frmAsync.Width - 50
                 .Left = 10
                 .Top = 5
                 .Minimum = 0
-                ' Setting Value outside 0 to 100000 throws ArgumentOutOfRangeException.
-                .Maximum = 100000
+                ' BeginAsyncProcess reports steps 0 to 10; a Value outside them throws ArgumentOutOfRangeException.
+                .Maximum = 10
             End With
 
             With m_frmAsync																				'Build cancel and continue buttons
@@ -144,7 +145,7 @@ Public Module iFormInterface
             'Timer stop
             sw.Stop()
 
-            m_lblResults.Text = "Finished after " & sw.Elapsed().TotalSeconds & "seconds"
+            m_lblResults.Text = "Finished after " & sw.Elapsed().TotalSeconds & " seconds"
             m_lblResults.Show()
             m_cmdOK.Show()
         End Function
@@ -164,6 +165,7 @@ Public Module iFormInterface
                                             End Sub, ct)
                 'value for the progress to report it to the frontend via ReportProgress(i)
                 myProgress.Report(i)
+                DirectCast(m_myProgress, IProgress(Of Int32))?.Report(i)
 
                 'cancellation Request
                 If ct.IsCancellationRequested Then

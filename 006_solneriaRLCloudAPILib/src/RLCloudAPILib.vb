@@ -206,7 +206,7 @@ Partial Public Module RLCloudAPILib
             Dim strAppendBlobRoot As String
             Dim rtnVal As Boolean = False
 
-            strAppendBlobRoot = System.IO.Path.GetDirectoryName(pv_strAppendBlob).Replace("/", "\")
+            strAppendBlobRoot = If(System.IO.Path.GetDirectoryName(pv_strAppendBlob), "").Replace("/", "\")
             'Scan the list of valid root paths
             If m_lstOfValidRootPaths.Contains(strAppendBlobRoot) Then
                 rtnVal = True

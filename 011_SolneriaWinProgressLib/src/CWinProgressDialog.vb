@@ -73,7 +73,7 @@ Public Class CWinProgressDialog
                 pbProgress.Step = 1
             End If
             ShowDialog(m_Owner)
-            If m_Error IsNot Nothing Then Throw m_Error
+            If m_Error IsNot Nothing Then Throw New Exception(xGetExceptionInfo(m_Error, ""))
         Catch ex As Exception
             ex.Data.Add("pv_Title", pv_Title)
             Throw New Exception(xGetExceptionInfo(ex, ""))

@@ -185,6 +185,10 @@ Public Class CAppLogTests
                         lv_Log.SendMessage("Step {0} of the run", "two")
                         lv_Results.Add(lv_Shown("Step two of the run"))
                     End Sub, "Running D Test", False, WinProgressStyles.Steps, WinProgressEndStyles.CloseOnEnd, 2)
+                ' A failing sub's error names that sub, not the dialog.
+                Dim lv_Error As Exception = Thrown(Sub() CAppLog.RunAppAsyncWithProgress(lv_Log, AddressOf FailingSubMain, "Failing D Test", False, WinProgressStyles.Marquee, WinProgressEndStyles.CloseOnEnd, 0))
+                Assert.Contains("CAppLogTests.FailingSubMain()", lv_Error.Message)
+                Assert.Contains("the sub failed", lv_Error.Message)
             End Using
             Assert.Equal({True, True}, lv_Results)
             Assert.Contains("Running D Test", lv_Seen)
@@ -193,5 +197,9 @@ Public Class CAppLogTests
         Finally
             DeleteDir(lv_Dir)
         End Try
+    End Sub
+
+    Private Shared Sub FailingSubMain()
+        Throw New InvalidOperationException("the sub failed")
     End Sub
 End Class

@@ -137,6 +137,7 @@ Public Class RLCloudAPILibTests
         Next
         Dim myBlob As String = UniqueBlob("Other")
         Assert.Equal("Error in CloudAppend root name " & myBlob, m_Api.CloudAppend(myBlob, New List(Of String) From {"x"}))
+        Assert.Equal("Error in CloudAppend root name /", m_Api.CloudAppend("/", New List(Of String) From {"x"}))
         Assert.False(m_Api.CloudAppendBlobExists(myBlob))
         Assert.StartsWith("Error in CloudUpload root name", m_Api.CloudUpload(myBlob, "x"))
         Assert.StartsWith("Error in CloudDownload root name", m_Api.CloudDownload(myBlob, "x"))

@@ -43,7 +43,8 @@ Public Class RLIAsyncLibTests
             Assert.True(myToken.CanBeCanceled)
             Assert.False(myToken.IsCancellationRequested)
             Assert.StartsWith("Finished after ", myText)
-            Assert.InRange(Double.Parse(myText.Substring(15).Replace("seconds", "")), 0.3, 10)
+            Assert.EndsWith(" seconds", myText)
+            Assert.InRange(Double.Parse(myText.Substring(15).Replace(" seconds", "")), 0.3, 10)
         End Using
     End Sub
 
@@ -62,12 +63,16 @@ Public Class RLIAsyncLibTests
                     End Try
                 End Sub
             RunForm(myAsync, Function(b)
-                                 If myReports.Count > 0 Then b.PerformClick()
+                                 If myReports.Count > 1 Then b.PerformClick()
                                  Return myOutcome IsNot Nothing
                              End Function)
             Assert.Equal("canceled", myOutcome)
-            Assert.InRange(myReports.Count, 1, 10)
+            Assert.InRange(myReports.Count, 2, 10)
             Assert.Equal(0, myReports(0))
+            ' The form's bar shows the last reported step of its 0 to 10.
+            Dim myBar As ProgressBar = myAsync.m_frmAsync.Controls.OfType(Of ProgressBar)().Single()
+            Assert.Equal(myReports.Last(), myBar.Value)
+            Assert.Equal(10, myBar.Maximum)
             ' Left alone, the process runs to its end.
             Assert.Equal("someString", Task.Run(Function() myAsync.BeginAsyncProcess(CancellationToken.None, New Progress(Of Integer))).Result)
         End Using
