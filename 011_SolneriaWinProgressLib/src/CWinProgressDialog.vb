@@ -15,7 +15,7 @@ End Enum
 
 ''' <summary>
 ''' A modal progress dialog. ShowProgressAsync runs a sub on BackgroundWorker, shows the text of each
-''' progress report (its UserState) and returns when the dialog closes, rethrowing what the sub threw.
+''' progress report (its UserState) and returns when the dialog closes; what the sub threw comes back as a new exception with its info.
 ''' </summary>
 Public Class CWinProgressDialog
     Inherits Form
