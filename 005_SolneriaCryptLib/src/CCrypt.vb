@@ -54,7 +54,7 @@ Public Class CCrypt
                wv_TripleDES.Key = wv_HashMD5.ComputeHash(Encoding.ASCII.GetBytes(ScrambleKey(Key())))
                wv_TripleDES.Mode = CipherMode.ECB
                Dim wv_Encryptor As ICryptoTransform = wv_TripleDES.CreateEncryptor()
-               Dim buff() As Byte = UnicodeEncoding.ASCII.GetBytes(pv_TextToEncrypt)
+               Dim buff() As Byte = Encoding.UTF8.GetBytes(pv_TextToEncrypt)
                wv_Result = Convert.ToBase64String(wv_Encryptor.TransformFinalBlock(buff, 0, buff.Length))
             End Using
          End Using
@@ -72,7 +72,7 @@ Public Class CCrypt
                wv_TripleDES.Mode = CipherMode.ECB
                Dim wv_Decryptor As ICryptoTransform = wv_TripleDES.CreateDecryptor()
                Dim buff() As Byte = Convert.FromBase64String(pv_TextToDecrypt)
-               wv_Result = UnicodeEncoding.ASCII.GetString(wv_Decryptor.TransformFinalBlock(buff, 0, buff.Length))
+               wv_Result = Encoding.UTF8.GetString(wv_Decryptor.TransformFinalBlock(buff, 0, buff.Length))
             End Using
          End Using
       Catch ex As Exception

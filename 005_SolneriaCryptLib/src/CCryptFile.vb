@@ -8,8 +8,10 @@ Imports Solneria.ExtensionLib.ExtensionLib
 
 Public Class CCryptFile
    Public Shared Function GenerateKey() As String
-      Dim wv_DesCrypto As DESCryptoServiceProvider = CType(DES.Create(), DESCryptoServiceProvider)
-      Return System.Text.Encoding.ASCII.GetString(wv_DesCrypto.Key)
+      Using wv_DesCrypto As DESCryptoServiceProvider = CType(DES.Create(), DESCryptoServiceProvider)
+         'Each byte keeps its low seven bits, so the ASCII key text that CryptDeCrypt reads loses none of them
+         Return System.Text.Encoding.ASCII.GetString(wv_DesCrypto.Key.Select(Function(b) CByte(b And &H7F)).ToArray())
+      End Using
    End Function
    Public Shared Sub CryptDeCrypt(in_file As String, out_file As String, encrypt As Boolean, sKey As String)
       Try

@@ -6,6 +6,8 @@ Public Class CryptLibTests
         Dim myEnc As String = CCrypt.Encrypt("plain text of the test")
         Assert.NotEqual("plain text of the test", myEnc)
         Assert.Equal("plain text of the test", CCrypt.Decrypt(myEnc))
+        ' Accented and other non-ASCII characters come back as they went in.
+        Assert.Equal("Café – €5", CCrypt.Decrypt(CCrypt.Encrypt("Café – €5")))
     End Sub
 
     <Fact>
@@ -28,6 +30,9 @@ Public Class CryptLibTests
             Assert.NotEqual(myPlain, File.ReadAllBytes(myStem & ".enc"))
             CCryptFile.CryptDeCrypt(myStem & ".enc", myStem & ".out", False, myKey)
             Assert.Equal(myPlain, File.ReadAllBytes(myStem & ".out"))
+            ' Random bytes above 127 no longer all become "?": about 1 character in 128 is one.
+            Dim myKeys As String = String.Concat(Enumerable.Range(0, 20).Select(Function(i) CCryptFile.GenerateKey()))
+            Assert.InRange(myKeys.Count(Function(c) c = "?"c), 0, 15)
         Finally
             For Each myExt In {".in", ".enc", ".out"}
                 File.Delete(myStem & myExt)
