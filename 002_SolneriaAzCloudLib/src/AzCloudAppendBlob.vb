@@ -196,10 +196,11 @@ Public Class AzCloudAppendBlob
     ''' <summary>
     ''' The order is: clear the target name, copy, delete the source, then repoint this object. If
     ''' the copy throws, the source and this object are unchanged. If deleting the source fails,
-    ''' both blobs exist and this object keeps the old name.
+    ''' both blobs exist and this object keeps the old name. The blob's own name leaves it as it is.
     ''' </summary>
     Public Sub Rename(ByVal pv_NewAppendBlobName As String)
         Try
+            If pv_NewAppendBlobName = _AppendBlobName Then Exit Sub
             Dim l_NewAzCloudAppendBlob As New AzCloudAppendBlob(AzCloudContainer, pv_NewAppendBlobName)
             If l_NewAzCloudAppendBlob.ExistsOnServer Then
                 l_NewAzCloudAppendBlob.Delete()
@@ -223,8 +224,9 @@ Public Class AzCloudAppendBlob
 
     Public Sub Create()
         Try
-            ' Create never throws. Use ExistsOnServer to confirm the blob is there.
-            _CloudAppendBlob.CreateOrReplace(AccessCondition.GenerateEmptyCondition, Nothing, Nothing)
+            ' Create never throws. Use ExistsOnServer to confirm the blob is there. An existing blob
+            ' is kept with its appended text.
+            _CloudAppendBlob.CreateOrReplace(AccessCondition.GenerateIfNotExistsCondition, Nothing, Nothing)
         Catch ex As Exception
             ex.Data.Add("_AppendBlobName", _AppendBlobName)
             'Continue if the blob already exists.

@@ -190,10 +190,11 @@ Public Class AzCloudBlockBlob
 
     ''' <summary>
     ''' The source is deleted only after the copy has succeeded. If that delete fails, both blobs
-    ''' remain and this object still points at the old name.
+    ''' remain and this object still points at the old name. The blob's own name leaves it as it is.
     ''' </summary>
     Public Sub Rename(ByVal pv_NewBlockBlobName As String)
         Try
+            If pv_NewBlockBlobName = _BlockBlobName Then Exit Sub
             Dim l_NewAzCloudBlockBlob As New AzCloudBlockBlob(AzCloudContainer, pv_NewBlockBlobName)
             If l_NewAzCloudBlockBlob.ExistsOnServer Then
                 l_NewAzCloudBlockBlob.Delete()

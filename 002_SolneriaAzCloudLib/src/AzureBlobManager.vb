@@ -331,13 +331,10 @@ Public Class AzCloudContainer : Implements IDisposable
                 myListBlobItems = _CloudBlobContainer.ListBlobs(useFlatBlobListing:=True)
             Else
                 If pv_Folderpath IsNot Nothing And pv_FilePrefixes Is Nothing Then
-                    ' The folder is used as a raw prefix with no "/" appended, so "docs" also
-                    ' matches "docs2/a.txt".
-                    myListBlobItems = _CloudBlobContainer.ListBlobs(prefix:=pv_Folderpath, useFlatBlobListing:=True)
+                    ' The folder gets a "/", so "docs" lists "docs/a.txt" but not "docs2/a.txt".
+                    myListBlobItems = _CloudBlobContainer.ListBlobs(prefix:=pv_Folderpath & "/", useFlatBlobListing:=True)
                 Else
                     Dim myFilePath As String = ""
-                    ' An empty pv_FilePrefixes array skips this loop, so the method returns
-                    ' Nothing.
                     For Each myFilePrefix In pv_FilePrefixes
                         If pv_Folderpath IsNot Nothing Then
                             ' Example: folder "docs" and prefix "inv" give the prefix "docs/inv",
@@ -355,6 +352,8 @@ Public Class AzCloudContainer : Implements IDisposable
 							myListBlobItems = myListBlobItems.Concat(_CloudBlobContainer.ListBlobs(prefix:=myFilePath, useFlatBlobListing:=True))
 						End If
                     Next
+                    ' An empty pv_FilePrefixes array lists nothing.
+                    If myListBlobItems Is Nothing Then myListBlobItems = New List(Of IListBlobItem)
                 End If
             End If
         Catch ex As Exception
@@ -368,9 +367,8 @@ Public Class AzCloudContainer : Implements IDisposable
         Try
             myRemoteFiles = New List(Of String)
             For Each myItem In ListBlobsFlat(pv_Folderpath, pv_FilePrefixes)
-                ' Every listed item must be a block blob. Any other blob type makes CType throw,
-                ' and the whole listing fails with no partial result.
-                Dim myBlob As CloudBlockBlob = CType(myItem, CloudBlockBlob)
+                ' Block, append and page blobs are all listed.
+                Dim myBlob As CloudBlob = CType(myItem, CloudBlob)
                 ' A pv_BlobNameType other than these two adds nothing for that blob, so the list
                 ' can come back shorter than the listing.
                 Select Case pv_BlobNameType
@@ -393,9 +391,13 @@ Public Class AzCloudContainer : Implements IDisposable
         Try
             myBlobStatss = New List(Of BlockBlobInfo)
             For Each myItem In ListBlobsFlat(pv_Folderpath, pv_FilePrefixes)
-                Dim myBlob As CloudBlockBlob = CType(myItem, CloudBlockBlob)
+                Dim myBlob As CloudBlob = CType(myItem, CloudBlob)
                 ' The listed item is used only for its name. The details come from a new
-                ' AzCloudBlockBlob built for that name, in listing order.
+                ' AzCloudBlockBlob (or AzCloudAppendBlob) built for that name, in listing order.
+                If TypeOf myBlob Is CloudAppendBlob Then
+                    myBlobStatss.Add(GetAppendBlob(myBlob.Name).BlockBlobInfo)
+                    Continue For
+                End If
                 Dim myBlockBlob As AzCloudBlockBlob = GetBlockBlob(myBlob.Name)
                 myBlobStatss.Add(myBlockBlob.BlockBlobInfo)
             Next

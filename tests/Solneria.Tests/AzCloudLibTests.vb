@@ -43,23 +43,25 @@ Public Class AzCloudLibTests : Implements IDisposable
         For Each myBlob In {"docs/inv01.txt", "docs/x/inv02.txt", "docs/rep.txt", "docs2/inv03.txt", "top.txt"}
             myCont.UploadFile(LocalFile("f.txt", myBlob), myBlob)
         Next
-        Assert.Equal(5, myCont.DirList(BlobNameTypes.BlobName).Count)
-        ' The folder is a raw prefix; with file prefixes each is looked up right below the folder.
-        Assert.Equal({"docs/inv01.txt", "docs/rep.txt", "docs/x/inv02.txt", "docs2/inv03.txt"}, myCont.DirList(BlobNameTypes.BlobName, "docs").ToArray())
+        myCont.GetAppendBlob("app.log").Create()
+        Assert.Equal(6, myCont.DirList(BlobNameTypes.BlobName).Count)
+        ' A folder lists what lies below it; with file prefixes each is looked up right below the folder.
+        Assert.Equal({"docs/inv01.txt", "docs/rep.txt", "docs/x/inv02.txt"}, myCont.DirList(BlobNameTypes.BlobName, "docs").ToArray())
         Assert.Equal({"docs/inv01.txt"}, myCont.DirList(BlobNameTypes.BlobName, "docs", {"inv"}).ToArray())
         Assert.Equal({"docs/rep.txt", "docs/x/inv02.txt"}, myCont.DirList(BlobNameTypes.BlobName, "docs", {"rep", "x/"}).ToArray())
         Assert.Equal({"top.txt", "docs2/inv03.txt"}, myCont.DirList(BlobNameTypes.BlobName, Nothing, {"top", "docs2"}).ToArray())
-        Assert.EndsWith("/" & myName & "/top.txt", myCont.DirList(BlobNameTypes.URI, "top").Single())
+        Assert.EndsWith("/" & myName & "/top.txt", myCont.DirList(BlobNameTypes.URI, Nothing, {"top"}).Single())
         Dim myInfo As BlockBlobInfo = myCont.DirListDetails(Nothing, {"top"}).Single()
         Assert.Equal("top.txt", myInfo.Name)
         Assert.Equal(7L, myInfo.Size)
+        Assert.Equal("app.log", myCont.DirListDetails(Nothing, {"app"}).Single().Name)
         myCont.RenameFile("top.txt", "docs/top.txt")
         myCont.DownloadFile("docs/top.txt", Path.Combine(myDir, "down.txt"))
         Assert.Equal("top.txt", File.ReadAllText(Path.Combine(myDir, "down.txt")))
         Assert.False(myCont.FileExists("top.txt"))
         myCont.DeleteFile("docs/top.txt")
         myCont.DeleteFile("docs/top.txt")
-        Assert.Equal(4, myCont.DirList(BlobNameTypes.BlobName).Count)
+        Assert.Equal(5, myCont.DirList(BlobNameTypes.BlobName).Count)
     End Sub
 
     <Fact>
@@ -88,6 +90,8 @@ Public Class AzCloudLibTests : Implements IDisposable
         myBlob.Rename("b/two.txt")
         Assert.Equal("b/two.txt", myBlob.BlockBlobName)
         Assert.False(myCont.FileExists("b/one.txt"))
+        ' Its own name leaves the blob as it is.
+        myBlob.Rename("b/two.txt")
         myBlob.Download(Path.Combine(myDir, "down.txt"))
         Assert.Equal("block", File.ReadAllText(Path.Combine(myDir, "down.txt")))
         myBlob.Delete()
@@ -104,10 +108,13 @@ Public Class AzCloudLibTests : Implements IDisposable
         Assert.True(myLog.ExistsOnServer())
         myLog.Append("a,")
         myLog.Append("b")
+        ' Create on an existing append blob keeps what was appended.
+        myLog.Create()
         Assert.Equal(3L, myLog.BlockBlobInfo.Size)
         Dim myCopy As AzCloudAppendBlob = myCont.GetAppendBlob("copy.txt")
         myLog.CopyTo(myCopy)
         ' Azurite shares the appended blocks of a copy with its source, so only one of them is appended to.
+        myLog.Rename("log2.txt")
         myLog.Rename("log2.txt")
         Assert.False(myCont.GetAppendBlob("log.txt").ExistsOnServer())
         myLog.Append(",d")
@@ -148,6 +155,11 @@ Public Class AzCloudLibTests : Implements IDisposable
         Dim myInfo As CloudFileInfo = LocalFileInfo.GetCloudFileInfo(Path.Combine(myRoot, "cont", "x", "y", "z.txt"), myRoot)
         Assert.Equal("cont", myInfo.CloudContainerName)
         Assert.Equal("x/y/z.txt", myInfo.CloudFilepath)
+        ' Only the leading root is cut off, and a file right in the root keeps its whole name.
+        myInfo = LocalFileInfo.GetCloudFileInfo(Path.Combine("r", "cont", "r", "top.txt"), "r")
+        Assert.Equal({"cont", "r/top.txt"}, {myInfo.CloudContainerName, myInfo.CloudFilepath})
+        myInfo = LocalFileInfo.GetCloudFileInfo(Path.Combine(myRoot, "top.txt"), myRoot)
+        Assert.Equal({"", "top.txt"}, {myInfo.CloudContainerName, myInfo.CloudFilepath})
         Assert.Throws(Of Exception)(Function() LocalFolder.GetListOfFilepaths(Path.Combine(myDir, "none")))
     End Sub
 End Class

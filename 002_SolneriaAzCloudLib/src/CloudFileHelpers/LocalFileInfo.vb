@@ -34,14 +34,13 @@ Public Class LocalFileInfo
             Dim cloudFilepath As String
 
             ' Example: the file "C:\root\docs\a\b.txt" with root "C:\root" gives "docs\a\b.txt".
-            ' Replace removes every occurrence of the root, not only the leading one. Remove(0, 1)
-            ' drops the backslash after the root, so the root must be given without a trailing
-            ' backslash.
-            cloudFilepath = pv_LocalFilepath.Replace(pv_LocalNonCloudRootPath, "").Remove(0, 1)
+            ' Only the leading root is cut off. Remove(0, 1) drops the backslash after the root, so
+            ' the root must be given without a trailing backslash.
+            cloudFilepath = pv_LocalFilepath.Substring(pv_LocalNonCloudRootPath.Length).Remove(0, 1)
             cloudContainerName = cloudFilepath.xBefore(IO.Path.DirectorySeparatorChar, True)
             ' Skips the container name and the one separator character after it, so "docs\a\b.txt"
-            ' becomes "a\b.txt". Remove throws when nothing follows the container name.
-            cloudFilepath = cloudFilepath.Substring(cloudContainerName.Length).Remove(0, 1)
+            ' becomes "a\b.txt". A file right in the root has no container name and keeps its name.
+            cloudFilepath = cloudFilepath.Substring(cloudContainerName.Length).Remove(0, If(cloudContainerName = "", 0, 1))
             ' Blob paths use forward slashes, so "a\b.txt" becomes "a/b.txt".
             cloudFilepath = cloudFilepath.Replace(IO.Path.DirectorySeparatorChar, "/")
             retCFI = New CloudFileInfo(cloudContainerName, cloudFilepath)
