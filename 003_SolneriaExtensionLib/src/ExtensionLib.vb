@@ -724,7 +724,7 @@ Public Module ExtensionLib
   Public Sub xDeleteAllRows(pv_DataTable As DataTable)
     Dim dr As DataRow
     Try
-      For Each dr In pv_DataTable.Rows
+      For Each dr In pv_DataTable.Select()
         If Not dr.RowState = DataRowState.Deleted Then
           dr.Delete()
         End If
@@ -787,7 +787,7 @@ Public Module ExtensionLib
           dr.Item("MaxLength") = dc.MaxLength.ToString
           dr.Item("AllowDBNull") = dc.AllowDBNull.ToString
           dr.Item("Unique") = dc.Unique.ToString
-          dr.Item("PrimaryKey") = strPkColumns.Contains(dc.ColumnName).ToString
+          dr.Item("PrimaryKey") = pv_DataTable.PrimaryKey.Contains(dc).ToString
           .Rows.Add(dr)
         Next
       End With
@@ -1009,7 +1009,7 @@ Public Module ExtensionLib
         newDR = dtOut.NewRow
         Dim dc As DataColumn
         For Each dc In dtOut.Columns
-          newDR.Item(dc.Ordinal) = dr1.Item(dc.Ordinal).ToString.Trim
+          newDR.Item(dc.Ordinal) = If(IsDBNull(dr1.Item(dc.Ordinal)), dr1.Item(dc.Ordinal), dr1.Item(dc.Ordinal).ToString.Trim)
         Next
         dtOut.Rows.Add(newDR)
       Next
@@ -1021,7 +1021,7 @@ Public Module ExtensionLib
         newDR = dtOut.NewRow
         Dim dc As DataColumn
         For Each dc In dtOut.Columns
-          newDR.Item(dc.Ordinal) = dr2.Item(dc.Ordinal).ToString.Trim
+          newDR.Item(dc.Ordinal) = If(IsDBNull(dr2.Item(dc.Ordinal)), dr2.Item(dc.Ordinal), dr2.Item(dc.Ordinal).ToString.Trim)
         Next
         dtOut.Rows.Add(newDR)
       Next
@@ -1337,7 +1337,8 @@ Public Module ExtensionLib
         strColumns += String.Format("{0} = {1}", dc.ColumnName, xFormatString(dc, intCurrent, "'"c))
         intCurrent += 1
       Next
-      xPkFilterString = String.Format(strColumns, xPkValues(pv_DataRow))
+      'Quotes in text values are doubled so that they do not end the value.
+      xPkFilterString = String.Format(strColumns, xPkValues(pv_DataRow).Select(Function(v) If(TypeOf v Is String, CStr(v).Replace("'", "''"), v)).ToArray())
     Catch ex As Exception
       Throw New Exception(xGetExceptionInfo(ex))
     End Try
@@ -1415,7 +1416,8 @@ Public Module ExtensionLib
           End If
 
           strSqlColumns.Append(strColumnName)
-          strTempColumn = pv_DataRow(dc).ToString
+          'Numbers and dates are written the same way whatever the machine's culture.
+          strTempColumn = Convert.ToString(pv_DataRow(dc), Globalization.CultureInfo.InvariantCulture)
 
           'Replace all "'" with "''" so SQL server doesn't think that quotes are terminators.
           If strSqlDelim = "'" Then

@@ -38,6 +38,8 @@ Public Module PubLib
         ByVal infoSize As Integer, _
         ByVal flags As Integer) As IntPtr
 
+    Private Declare Function DestroyIcon Lib "user32.dll" (ByVal hIcon As IntPtr) As Boolean
+
     ''' <summary>
     ''' Prompt user with an open file dialog.
     ''' </summary>
@@ -166,7 +168,9 @@ Public Module PubLib
             '-Create the icon from the handle.
             Dim invokeParams As [Object]() = {lvFileInfo.IconHandle}
             Dim output As Icon = DirectCast(constructor.Invoke(invokeParams), Icon)
-            retIco = output
+            '-The copy owns its own handle, so the shell's icon handle is released.
+            retIco = DirectCast(output.Clone(), Icon)
+            DestroyIcon(lvFileInfo.IconHandle)
         Catch ex As Exception
             ex.Data.Add("pv_ExeFilepath", pv_ExeFilepath)
             Throw New Exception(xGetExceptionInfo(ex, ""))
@@ -434,7 +438,7 @@ Public Module PubLib
         Dim retInt As Integer
         ' DBNull.Value has an empty ToString, so it takes the default. So does any text
         ' Integer.TryParse rejects, such as "12.5".
-        If Not Integer.TryParse(pv_objVal.ToString, retInt) Then retInt = pv_iNullOrEmptyVal
+        If Not Integer.TryParse(pv_objVal?.ToString, retInt) Then retInt = pv_iNullOrEmptyVal
         Return retInt
     End Function
 
@@ -450,7 +454,7 @@ Public Module PubLib
         Dim retDbl As Double
         ' Parsing uses the current culture, so the decimal separator depends on the machine
         ' settings.
-        If Not Double.TryParse(pv_objVal.ToString, retDbl) Then retDbl = pv_dblNullOrEmptyVal
+        If Not Double.TryParse(pv_objVal?.ToString, retDbl) Then retDbl = pv_dblNullOrEmptyVal
         Return retDbl
     End Function
 
@@ -466,7 +470,7 @@ Public Module PubLib
         Dim retDec As Decimal
         ' Parsing uses the current culture, so the decimal separator depends on the machine
         ' settings.
-        If Not Decimal.TryParse(pv_objVal.ToString, retDec) Then retDec = pv_decNullOrEmptyVal
+        If Not Decimal.TryParse(pv_objVal?.ToString, retDec) Then retDec = pv_decNullOrEmptyVal
         Return retDec
     End Function
 
@@ -482,7 +486,7 @@ Public Module PubLib
         Dim retStr As String
         ' Whitespace-only values trim to empty and take the default. Non-empty results come back
         ' trimmed.
-        retStr = pv_objVal.ToString.Trim
+        retStr = pv_objVal?.ToString.Trim
         '-Test for Null, Empty, or White Space.
         If String.IsNullOrEmpty(retStr) Then retStr = pv_strNullOrEmptyVal
         Return retStr
@@ -507,7 +511,7 @@ Public Module PubLib
         ' The result is the text "True" or "False", not the Y/N input. With the defaults, empty
         ' input gives "False", and a value matching neither argument also gives "False". If the
         ' true and false values are equal, true wins because it is tested first.
-        retStr = pv_objVal.ToString.Trim
+        retStr = pv_objVal?.ToString.Trim
         '-Test for Null, Empty, or White Space.
         If String.IsNullOrEmpty(retStr) Then retStr = pv_strNullOrEmptyVal
         '-Convert value to a Boolean value.
@@ -552,7 +556,7 @@ Public Module PubLib
                 ' For non-numeric text, the last character is replaced by the digit from the table
                 ' below and the result is negated. Example with 2 decimals: "1234}" becomes
                 ' "12340", then "123.40", then -123.4. A trailing space leaves the result at 0. A
-                ' last character not in the table is kept as is, so CDbl throws and the error is
+                ' last character not in the table is kept as is, so the parse throws and the error is
                 ' rethrown.
                 If Not IsNumeric(strInput) Then
                     Dim strTemp As String = ""
@@ -572,14 +576,14 @@ Public Module PubLib
                         End Select
                         Mid(strInput, Len(strInput), 1) = strTemp
                         strInput = strInput.Insert((Len(strInput) - NbrOfDecimals), ".")
-                        ConvertAS400StrToDbl = (CDbl(strInput) * -1)
+                        ConvertAS400StrToDbl = (Double.Parse(strInput, Globalization.CultureInfo.InvariantCulture) * -1)
                     End If
                 ElseIf IsNumeric(strInput) Then
                     ' The decimal point goes NbrOfDecimals characters from the end, so "12345"
                     ' with 2 decimals gives 123.45. More decimals than characters makes Insert
                     ' throw.
                     strInput = strInput.Insert((Len(strInput) - NbrOfDecimals), ".")
-                    ConvertAS400StrToDbl = CDbl(strInput)
+                    ConvertAS400StrToDbl = Double.Parse(strInput, Globalization.CultureInfo.InvariantCulture)
                 End If
             End If
         Catch ex As Exception

@@ -103,6 +103,19 @@ Friend Module AppLibTestKit
         End Try
     End Function
 
+    ''' <summary>
+    ''' Runs pv_Act with the thread's culture set to pv_Name, then puts the old one back.
+    ''' </summary>
+    Public Sub InCulture(pv_Name As String, pv_Act As Action)
+        Dim lv_Old As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo(pv_Name)
+        Try
+            pv_Act()
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = lv_Old
+        End Try
+    End Sub
+
     Public Sub DeleteDir(pv_Dir As String)
         If Directory.Exists(pv_Dir) Then Directory.Delete(pv_Dir, True)
     End Sub

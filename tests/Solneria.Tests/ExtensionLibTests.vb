@@ -147,6 +147,11 @@ Public Class ExtensionLibTests
     lv_Other.Rows(0)("Name") = " Cy "
     Dim lv_M As DataTable = lv_DT.xToTableMerge(lv_Other, {"Name"}, {"Name"}, "M", "Name", True)
     Assert.Equal({"Ann", "Bob", "Cy"}, lv_M.Rows.Cast(Of DataRow).Select(Function(r) CStr(r(0))).OrderBy(Function(s) s))
+    ' A null in a typed column stays null.
+    Dim lv_Qty As New DataTable("Q")
+    lv_Qty.Columns.Add("Qty", GetType(Integer)).AllowDBNull = True
+    lv_Qty.Rows.Add(DBNull.Value)
+    Assert.Equal(DBNull.Value, lv_Qty.xToTableMerge(lv_Qty, {"Qty"}, {"Qty"}, "QM", "Qty", False).Rows(1)("Qty"))
     Dim lv_P As DataTable = lv_DT.xToTableMerge(lv_Other, "P", False)
     Assert.Equal("P", lv_P.TableName)
     Assert.Equal({" Cy ", "Bob"}, lv_P.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("Name"))))
@@ -165,10 +170,14 @@ Public Class ExtensionLibTests
     lv_DT.xOverridePrimaryKey("Name")
     Assert.Equal("Name", lv_DT.xColumnNamesPK)
     lv_DT.AcceptChanges()
+    lv_DT.Rows.Add(4, "Di")
     lv_DT.xDeleteAllRows()
     Assert.All(lv_DT.Rows.Cast(Of DataRow), Sub(r) Assert.Equal(DataRowState.Deleted, r.RowState))
     Assert.Equal(New Object() {9, "Ann"}, lv_DT.Rows(0).xItemArrayOriginal)
     Assert.Equal("Name = 'Ann'", lv_DT.Rows(0).xPkFilterString)
+    ' A quote in a key value stays inside the filter's text.
+    Dim lv_Quote As DataRow = lv_DT.Rows.Add(3, "O'Neil")
+    Assert.Same(lv_Quote, lv_DT.Select(lv_Quote.xPkFilterString).Single())
   End Sub
 
   <Fact>
@@ -195,6 +204,12 @@ Public Class ExtensionLibTests
     Assert.Equal("'{1}'", lv_DT.Columns("Memo").xFormatString(1, "'"c))
     Dim lv_Nulls As DataRow = lv_DT.Rows.Add(DBNull.Value, DBNull.Value, DBNull.Value, DBNull.Value)
     Assert.Contains("Cannot build insert statment with all null values.", Thrown(Sub() lv_Nulls.xGetSqlInsertStatement(lv_DT, False, "T")).Message)
+    ' Numbers and dates are written the same way whatever the machine's culture.
+    Dim lv_Num As New DataTable("N")
+    lv_Num.Columns.Add("Rate", GetType(Decimal))
+    lv_Num.Columns.Add("Born", GetType(Date))
+    lv_Num.Rows.Add(1.5D, lv_Born)
+    InCulture("de-DE", Sub() Assert.Equal("INSERT INTO N (Rate,Born) VALUES (1.5,'03/15/2024 00:00:00')", lv_Num.Rows(0).xGetSqlInsertStatement(lv_Num, False, "N")))
   End Sub
 
   <Fact>

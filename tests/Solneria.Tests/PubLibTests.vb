@@ -112,6 +112,7 @@ Public Class PubLibTests
   <Fact>
   Public Sub E17_AS400Values()
     Assert.Equal(123.45D, PubLib.ConvertAS400StrToDbl("12345", 2))
+    InCulture("de-DE", Sub() Assert.Equal(-123.4D, PubLib.ConvertAS400StrToDbl("1234}", 2)))
     Assert.Equal(#3/15/2024#, PubLib.ConvertAS400Date("20240315", 8))
     Assert.Equal(#3/15/2024#, PubLib.ConvertAS400Date("031524", 6))
   End Sub
