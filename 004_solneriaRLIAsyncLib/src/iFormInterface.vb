@@ -24,6 +24,7 @@ Public Module iFormInterface
         ''' </summary>
         Private m_myToken As New CancellationTokenSource()
         Private m_myProgress As Progress(Of Integer)
+        Private m_Handlers As HandlersContext
         Private m_Counter As Integer = 0
         Private m_Text As String = ""
         Private m_bolAllowCancel As Boolean = False
@@ -141,6 +142,8 @@ Public Module iFormInterface
             Await Task.Factory.StartNew(Sub()
                                             PerformLongOperation(ct.Token)												'Calling the continuous processes
                                         End Sub, ct.Token, TaskCreationOptions.None, TaskScheduler.FromCurrentSynchronizationContext())  'Task Scheduler with current SynchronizationContext to avoid Cross Thread Operation
+            'wait for the Async Sub handlers to end
+            Await m_Handlers.Done.Task
 
             'Timer stop
             sw.Stop()
@@ -182,9 +185,16 @@ Public Module iFormInterface
                 'confirm the subscription of all subscribers
                 If True Then
                     ' Handlers run one after another on the UI thread, and with no subscribers
-                    ' this does nothing. An Async Sub handler returns at its first Await, so the
-                    ' timer stops then.
-                    RaiseEvent iPerformLongOperation(ct)
+                    ' this does nothing. An Async Sub handler returns at its first Await; it is
+                    ' counted in m_Handlers until it ends.
+                    m_Handlers = New HandlersContext(SynchronizationContext.Current)
+                    SynchronizationContext.SetSynchronizationContext(m_Handlers)
+                    Try
+                        RaiseEvent iPerformLongOperation(ct)
+                    Finally
+                        SynchronizationContext.SetSynchronizationContext(m_Handlers.Inner)
+                        m_Handlers.OperationCompleted()
+                    End Try
                 End If
 
             Catch ex As Exception
@@ -221,6 +231,37 @@ Public Module iFormInterface
         End Sub
     End Class
 
+
+    ''' <summary>
+    ''' Passes its work on to the UI context and counts the Async Sub handlers started under it;
+    ''' Done completes when the raising and every such handler have ended.
+    ''' </summary>
+    Friend Class HandlersContext
+        Inherits SynchronizationContext
+        Public ReadOnly Inner As SynchronizationContext
+        Public ReadOnly Done As New TaskCompletionSource(Of Boolean)
+        Private m_Count As Integer = 1
+
+        Public Sub New(ByVal pv_Inner As SynchronizationContext)
+            Inner = pv_Inner
+        End Sub
+
+        Public Overrides Sub Post(ByVal d As SendOrPostCallback, ByVal state As Object)
+            Inner.Post(d, state)
+        End Sub
+
+        Public Overrides Sub Send(ByVal d As SendOrPostCallback, ByVal state As Object)
+            Inner.Send(d, state)
+        End Sub
+
+        Public Overrides Sub OperationStarted()
+            Interlocked.Increment(m_Count)
+        End Sub
+
+        Public Overrides Sub OperationCompleted()
+            If Interlocked.Decrement(m_Count) = 0 Then Done.TrySetResult(True)
+        End Sub
+    End Class
 
     Public Interface IFormInterface_Async
         'Interface to interact with a form (the form is a longoperation result form)

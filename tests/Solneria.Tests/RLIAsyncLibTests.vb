@@ -62,11 +62,13 @@ Public Class RLIAsyncLibTests
                         myOutcome = "canceled"
                     End Try
                 End Sub
-            RunForm(myAsync, Function(b)
-                                 If myReports.Count > 1 Then b.PerformClick()
-                                 Return myOutcome IsNot Nothing
-                             End Function)
+            Dim myText As String = RunForm(myAsync, Function(b)
+                                                        If myReports.Count > 1 Then b.PerformClick()
+                                                        Return myOutcome IsNot Nothing
+                                                    End Function)
             Assert.Equal("canceled", myOutcome)
+            ' The time shown covers the Async Sub handler to its end: at least two steps of 200 ms.
+            Assert.InRange(Double.Parse(myText.Substring(15).Replace(" seconds", "")), 0.4, 10)
             Assert.InRange(myReports.Count, 2, 10)
             Assert.Equal(0, myReports(0))
             ' The form's bar shows the last reported step of its 0 to 10.
