@@ -155,10 +155,15 @@ Partial Public Module RLCloudAPILib
                     End With
                     rtnVal = myUserResponse
                     If myUserResponse Then
-                        HandleCheckForUpdates_DownloadInstaller(myAppendBlobRoot, m_dgv, m_dt)
+                        rtnVal = HandleCheckForUpdates_DownloadInstaller(myAppendBlobRoot, m_dgv, m_dt)
                         m_FormMsg.Close()
-                        HandleCheckForUpdates_RunInstaller(pv_Caller, m_dgv, m_dt)
-                        m_Result = m_myCheckForUpdateResults.Result_Success
+                        'A failed download or unzip runs no installer
+                        If rtnVal Then
+                            HandleCheckForUpdates_RunInstaller(pv_Caller, m_dgv, m_dt)
+                            m_Result = m_myCheckForUpdateResults.Result_Success
+                        Else
+                            m_Result = m_myCheckForUpdateResults.Result_Error
+                        End If
 
                     Else
                         m_FormMsg.Close()
@@ -217,7 +222,7 @@ Partial Public Module RLCloudAPILib
 
             Return lstRetVal
         End Function
-        Private Sub HandleCheckForUpdates_DownloadInstaller(pv_AppendBlobRoot As String, pv_dgv As DataGridView, pv_dt As DataTable)
+        Private Function HandleCheckForUpdates_DownloadInstaller(pv_AppendBlobRoot As String, pv_dgv As DataGridView, pv_dt As DataTable) As Boolean
             If IO.Directory.Exists(m_UNZIPRLINSTALLER) Then
                 Try
                     Dim directory As New IO.DirectoryInfo(m_PGMROOT)
@@ -243,7 +248,7 @@ Partial Public Module RLCloudAPILib
                 lstTextToSend.Clear()
                 lstTextToSend.Add("Error downloading " & pv_AppendBlobRoot & " installer- " & m_PGMRLINSTALLER)
                 FormatDGV(pv_dt, lstTextToSend, m_bmpStatus_Failure, pv_dgv)
-                Exit Sub
+                Return False
             Else
                 lstTextToSend.Clear()
                 lstTextToSend.Add(pv_AppendBlobRoot & " Installer download successful- " & m_PGMRLINSTALLER)
@@ -254,7 +259,7 @@ Partial Public Module RLCloudAPILib
                 lstTextToSend.Clear()
                 lstTextToSend.Add("Error unzipping " & pv_AppendBlobRoot & " installer- " & m_ZIPRLINSTALLER)
                 FormatDGV(pv_dt, lstTextToSend, m_bmpStatus_Failure, pv_dgv)
-                Exit Sub
+                Return False
             End If
             lstTextToSend.Clear()
             lstTextToSend.Add("Unzip successful- " & m_ZIPRLINSTALLER)
@@ -265,7 +270,8 @@ Partial Public Module RLCloudAPILib
             For Each fsInfo In myDirectory.EnumerateFileSystemInfos("*", IO.SearchOption.AllDirectories)
                 IO.File.SetAttributes(fsInfo.FullName, IO.FileAttributes.Normal)
             Next fsInfo
-        End Sub
+            Return True
+        End Function
         Private Sub HandleCheckForUpdates_GetAppManifest(pv_AppendBlobRoot As String, pv_dgv As DataGridView, pv_dt As DataTable)
             Dim m_lstTextToSend As New List(Of String)
             Dim myFolder As String = "C:\RLINSTALL\RLControlPanel"
@@ -311,7 +317,7 @@ Partial Public Module RLCloudAPILib
                 Dim strClientId As String = ""
 
                 For Each strExpayDB In myExpayDbFiles
-                    nPosStart = strExpayDB.LastIndexOf("\") + 1
+                    nPosStart = strExpayDB.LastIndexOfAny({"\"c, "/"c}) + 1
                     nPosEnd = strExpayDB.LastIndexOf("-")
                     strClientId = strExpayDB.Substring(nPosStart, nPosEnd - nPosStart)
                     lstExpayDbFiles.Add(strClientId)
@@ -326,7 +332,7 @@ Partial Public Module RLCloudAPILib
                 '-------------------------------------------------------------------------------------
                 Dim myEnabledClientIds As String = "" 'list of clients to enhance install parms
                 For Each lstRow In pv_lstOfManifestClients
-                    If myExpayDbFileClientIds.Contains(lstRow(0)) Then
+                    If lstExpayDbFiles.Contains(lstRow(0)) Then
                         myEnabledClientIds = myEnabledClientIds & lstRow(0) & ", "
                     End If
                 Next
@@ -490,6 +496,7 @@ Partial Public Module RLCloudAPILib
 
                 End Using
             Catch ex As Exception
+                rtnVal = False
                 MessageBox.Show("Error in DbDownload_UnZipDotNet " & ex.Message, "Unzip Error", MessageBoxButtons.OK, MessageBoxIcon.Error)
             End Try
             Return rtnVal
@@ -551,6 +558,7 @@ Partial Public Module RLCloudAPILib
             Using xKey As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.CurrentUser.OpenSubKey(myKey, False)
                 If xKey Is Nothing Then
                     Dim xNewKey As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.CurrentUser.CreateSubKey(myKey, Microsoft.Win32.RegistryKeyPermissionCheck.ReadWriteSubTree)
+                    xNewKey.Close()
                 End If
             End Using
 

@@ -53,7 +53,7 @@ Partial Public Module RLCloudAPILib
                 Dim strClientId As String = ""
 
                 For Each strExpayDB In lstExpayDbFiles
-                    nPosStart = strExpayDB.LastIndexOf("\") + 1
+                    nPosStart = strExpayDB.LastIndexOfAny({"\"c, "/"c}) + 1
                     nPosEnd = strExpayDB.LastIndexOf("-")
                     strClientId = strExpayDB.Substring(nPosStart, nPosEnd - nPosStart)
                     lstExpayDbClientIds.Add(strClientId)
@@ -63,7 +63,7 @@ Partial Public Module RLCloudAPILib
                 '-------------------------------------------------------------------------------------
                 Dim myEnabledClientIds As String = "" 'list of clients to enhance install parms
                 For Each lstRow In pv_lstOfManifestClients
-                    If myExpayDbFileClientIds.Contains(lstRow(0)) Then
+                    If lstExpayDbClientIds.Contains(lstRow(0)) Then
                         myEnabledClientIds = myEnabledClientIds & lstRow(0) & ", "
                     End If
                 Next
@@ -116,7 +116,7 @@ Partial Public Module RLCloudAPILib
 
                 If strRetTextMsg.Contains("Error") Then
                     MessageBox.Show("Error downloading " & pv_strAppendBlob)
-                    Return strRetMsg
+                    Return strRetTextMsg
                 End If
                 Dim objFileInfo As New System.IO.FileInfo(pv_strLocalFolderAndFileName)
                 Dim lngLocalFileSize = objFileInfo.Length

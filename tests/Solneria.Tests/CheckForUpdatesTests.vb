@@ -59,6 +59,8 @@ Public Class CheckForUpdatesTests
 
     <Fact>
     Public Sub P6_RunCheckForUpdates_AllAppsAreCurrent()
+        ' The beta client C01 is only part of this client's id.
+        File.WriteAllText("c:/RLDATA/C011-expay.mdb", "")
         PutBlob(m_Api, "CurrentAppVersion\RLAppManifest.txt", m_App & "," & FileVersionInfo.GetVersionInfo(m_App).FileVersion)
         Dim myCheck As New CheckForUpdates(m_Dgv, m_Dt)
         Using myBoxes As New MsgBoxAnswerer("OK")
@@ -99,6 +101,20 @@ Public Class CheckForUpdatesTests
         Assert.Contains(myMsgs, Function(m) m.StartsWith("Warning- Manifest version <> installed version"))
         Assert.Contains("BetaAppVersion Installer download successful- C:\RLINSTALL\RLInstaller\RLInstaller.exe", myMsgs)
         Assert.Contains("Unzip successful- C:\RLINSTALL\RLInstaller.zip", myMsgs)
+    End Sub
+
+    <Fact>
+    Public Sub P6_RunCheckForUpdates_FailedInstallerUnzipRunsNoInstaller()
+        File.WriteAllText("c:/RLDATA/C01-expay.mdb", "")
+        PutBlob(m_Api, "BetaAppVersion\RLAppManifest.txt", m_App & ",9.9.9.9")
+        PutBlob(m_Api, "BetaAppVersion\RLInstaller.zip", "not a zip")
+        Dim myCheck As New CheckForUpdates(m_Dgv, m_Dt)
+        Using myBoxes As New MsgBoxAnswerer("OK")
+            Assert.False(myCheck.RunCheckForUpdates("Test", True))
+            Assert.DoesNotContain(myBoxes.Texts, Function(t) t.StartsWith("EVRIVEL Installer"))
+        End Using
+        Assert.Equal("Error", myCheck.Result)
+        Assert.Contains("Error unzipping BetaAppVersion installer- C:\RLINSTALL\RLInstaller.zip", Messages())
     End Sub
 
     <Fact>

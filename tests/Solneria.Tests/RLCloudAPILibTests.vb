@@ -175,6 +175,10 @@ Public Class RLCloudAPILibTests
         Assert.Equal(myLog.LogSchema_Generic.Count + 1, myFields.Length)
         Assert.Equal({myBlob, "C01", "E7", "ended", "Info"}, {myFields(0), myFields(3), myFields(4), myFields(11), myFields(12)})
         Assert.Equal(m_AppInfo.Version.ToString, myFields(9))
+        ' A machine with no IPv4 address still logs, with that field empty.
+        DirectCast(GetType(clsLogFormat).GetField("m_lstOfIPAddresses", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(myLog), List(Of String)).Clear()
+        Assert.Equal("", myLog.FormatLog_v20200825(myBlob, m_AppInfo, "C01", "E7", myLines))
+        Assert.Equal("", ReadBlob(m_Api, myBlob).Split({vbCrLf}, StringSplitOptions.RemoveEmptyEntries).Last().Split("|"c)(8))
         m_Api.CloudDelete(myBlob)
 
         Dim myDates As New DataTable
@@ -221,10 +225,10 @@ Public Class RLCloudAPILibTests
         Dim myFolder As String = NewTempDir()
         Dim myBoxes As New MsgBoxAnswerer("OK")
         Try
-            PutBlob(m_Api, "CurrentAppVersion\RLEnableExpayPlusManifest.txt", "C01,Client One" & vbCrLf & "C03,Client Three" & vbCrLf & "no comma")
+            PutBlob(m_Api, "CurrentAppVersion\RLEnableExpayPlusManifest.txt", "C01,Client One" & vbCrLf & "C03,Client Three" & vbCrLf & "no comma" & vbCrLf & "C0,Part of C01")
             MonoLink(myFolder & "/m\RLEnableExpayPlusManifest.txt")
             Dim myManifest As List(Of List(Of String)) = myUtil.GetEnableExpayPlusManifest(myFolder & "/m")
-            Assert.Equal({"C01", "C03"}, myManifest.Select(Function(l) l(0)))
+            Assert.Equal({"C01", "C03", "C0"}, myManifest.Select(Function(l) l(0)))
 
             Assert.Equal("", myUtil.GetValidClientIds(myManifest, myFolder))
             For Each myId As String In {"C01", "C02", "C03"}
