@@ -155,8 +155,8 @@ Public Class CAppLog
                                         )
         Try
 
-            '// Format the log message.
-            Call SendMessage(pv_strMessage, CType(pv_MessageLevel, String))
+            '// Log the message as it is.
+            Call SendMessage(pv_strMessage)
 
             '// Show the message to the operator in a messagebox.
             System.Windows.Forms.MessageBox.Show(pv_strMessage, Me.AppInfo.AppCaption, MessageBoxButtons.OK, MessageBoxIcon.Information)
@@ -354,6 +354,7 @@ Public Class CAppLog
         '// Declare local constants.
         Dim AppLogsFilename As String
         Dim strMsgUser As String
+        Dim blnCloseFailed As Boolean = False
 
         Try
 
@@ -444,10 +445,11 @@ Public Class CAppLog
         Catch ex As Exception
 
             RaiseEvent OnClose("AppLog did not close successfully." & Environment.NewLine & Environment.NewLine & ex.xGetExceptionDetail)
+            blnCloseFailed = True
 
         Finally
             '// Set notification.
-            RaiseEvent OnClose("AppLog closed successfully.")
+            If Not blnCloseFailed Then RaiseEvent OnClose("AppLog closed successfully.")
 
             '// Release resources execute the virtual Dispose() procedure.
             Call Me.Dispose()

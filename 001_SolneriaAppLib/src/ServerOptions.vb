@@ -947,7 +947,7 @@ Public Class ServerOptions
                     ' The change id goes in unquoted, so ESC_SchemaChangeId must be numeric. The
                     ' result is stored as the text True or False. The date is the app's start
                     ' time, not the time of this change, so every row from one run shares it.
-                    strSqlLog += String.Format(" VALUES ({0},'{1}','{2}','{3}','{4}','{5}','{6}','{7}')", strSchemaChangeId, If(pv_ClientId, "").Replace("'", "''"), If(pv_ExpayDbFilepath, "").Replace("'", "''"), blnSchemaChangeSucceeded.ToString, strSchemaChangeError.ToString.Replace("'", "''"), String.Format("{0:MM/dd/yyyy HH:mm:ss}", pv_AppLog.Stats.StartTime), Environment.UserName.ToString, pv_AppLog.AppInfo.AppNameCleaned)
+                    strSqlLog += String.Format(" VALUES ({0},'{1}','{2}','{3}','{4}','{5}','{6}','{7}')", strSchemaChangeId, If(pv_ClientId, "").Replace("'", "''"), If(pv_ExpayDbFilepath, "").Replace("'", "''"), blnSchemaChangeSucceeded.ToString, strSchemaChangeError.ToString.Replace("'", "''"), String.Format("{0:MM/dd/yyyy HH:mm:ss}", pv_AppLog.Stats.StartTime), Environment.UserName.ToString.Replace("'", "''"), pv_AppLog.AppInfo.AppNameCleaned)
                     Try
                         pv_MyConnSqlSvr.ExecuteNonQuery2(strSqlLog)
                     Catch exLog As Exception
@@ -963,6 +963,9 @@ Public Class ServerOptions
             End While
         Catch ex As Exception
             Throw New Exception(xGetExceptionInfo(ex, ""))
+        Finally
+            If rdr IsNot Nothing Then rdr.Close()
+            cmd.Dispose()
         End Try
     End Sub
 
@@ -1052,7 +1055,7 @@ Public Class ServerOptions
             With objMailItem
                 .Save()
                 .Subject = pv_Subject
-                .Body = pv_Body
+                If pv_BodyIsHtml Then .HTMLBody = pv_Body Else .Body = pv_Body
                 strRecipients = pv_To.Split(";"c)
                 For Each strRecipient In strRecipients
                     .Recipients.Add(strRecipient)

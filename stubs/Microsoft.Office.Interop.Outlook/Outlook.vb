@@ -2,7 +2,7 @@
 ' Only the members ServerOptions.SendOutlookEmail calls. MailItem.Send writes the message as a text
 ' file into the folder <temp path>/OutlookStandIn/Sent (file name: time stamp and a GUID, ".txt"):
 ' lines "To: ", "Subject: ", "BodyFormat: ", one "Attachment: " per attachment, an empty line, then
-' the body. ResolveAll is True when no recipient is blank.
+' the body (HTMLBody when BodyFormat is olFormatHTML). ResolveAll is True when no recipient is blank.
 Imports System.IO
 
 Public Enum OlItemType
@@ -46,6 +46,7 @@ End Class
 Public Class MailItem
     Public Subject As String
     Public Body As String
+    Public HTMLBody As String
     Public BodyFormat As OlBodyFormat
     Public ReadOnly Recipients As New Recipients
     Public ReadOnly Attachments As New Attachments
@@ -65,7 +66,7 @@ Public Class MailItem
             lines.Add("Attachment: " & strSource)
         Next
         lines.Add("")
-        lines.Add(Body)
+        lines.Add(If(BodyFormat = OlBodyFormat.olFormatHTML, HTMLBody, Body))
         File.WriteAllLines(Path.Combine(strFolderpath, Now.ToString("yyyyMMdd_HHmmss_fff") & "_" & Guid.NewGuid.ToString("N") & ".txt"), lines)
     End Sub
 End Class

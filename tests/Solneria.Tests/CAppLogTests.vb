@@ -113,7 +113,7 @@ Public Class CAppLogTests
         Try
             Dim lv_Log As CAppLog = NewLog(lv_Dir, AppUiModes.Manned, String.Format(OptionsXml, Path.Combine(lv_Dir, "deliver")))
             Using lv_Timer As System.Windows.Forms.Timer = OnModal(lv_Seen)
-                lv_Log.SendMessageWithUserPrompt("Please check the input.")
+                lv_Log.SendMessageWithUserPrompt("Please check the input {x}.")
                 lv_Log.SendMessageWithUserPromptAndException("Step failed.", Thrown("inner cause"))
                 lv_Log.LoggingOptions.DeliveryFolderpath = Path.Combine(lv_Dir, "missing")
                 lv_Log.ExploreToDeliveryFolderpath()
@@ -124,7 +124,7 @@ Public Class CAppLogTests
                 lv_Log.Stats.SetResult(AppLogResultTypes.Failure)
                 lv_Log.Close()
             End Using
-            Assert.Contains("Please check the input.", lv_Seen)
+            Assert.Contains("Please check the input {x}.", lv_Seen)
             Assert.Contains("Step failed.", lv_Seen)
             Assert.Contains("Solneria.Tests D Test " & GetType(CAppLogTests).Assembly.GetName.Version.ToString, lv_Seen)
             Assert.Contains(lv_Seen, Function(s) s.StartsWith("Unable to explore to folderpath"))
@@ -133,7 +133,7 @@ Public Class CAppLogTests
             Assert.DoesNotContain("Quiet App", lv_Seen)
             Assert.Contains(lv_Seen, Function(s) s.StartsWith("Fabrikam detected one or more problems"))
             Dim lv_Text As String = File.ReadAllText(Directory.GetFiles(Path.Combine(lv_Dir, "deliver")).Single)
-            Assert.Contains("Please check the input.", lv_Text)
+            Assert.Contains("Please check the input {x}.", lv_Text)
             Assert.Contains(": inner cause", lv_Text)
         Finally
             DeleteDir(lv_Dir)

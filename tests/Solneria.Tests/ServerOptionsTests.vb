@@ -192,6 +192,11 @@ Public Class ServerOptionsTests
             Dim lv_New As String = Directory.GetFiles(lv_Sent).Except(lv_Before).Single
             Assert.Equal({"To: a@mail.example;b@mail.example", "Subject: Run report", "BodyFormat: olFormatPlain", "Attachment: " & lv_Attach, "", "All done."}, File.ReadAllLines(lv_New))
             File.Delete(lv_New)
+            ' By default the body is HTML and goes out as HTML.
+            ServerOptions.SendOutlookEmail(New Outlook.Application, "Run report", "<b>All done.</b>", "from@mail.example", "a@mail.example")
+            lv_New = Directory.GetFiles(lv_Sent).Except(lv_Before).Single
+            Assert.Equal({"BodyFormat: olFormatHTML", "<b>All done.</b>"}, File.ReadAllLines(lv_New).Where(Function(l) l.Contains("Format") Or l.Contains("<b>")))
+            File.Delete(lv_New)
             Assert.ThrowsAny(Of Exception)(Sub() ServerOptions.SendOutlookEmail(New Outlook.Application, "s", "b", "f", "a@mail.example", Path.Combine(lv_Dir, "missing.pdf")))
             Assert.ThrowsAny(Of Exception)(Sub() ServerOptions.SendOutlookEmail(New Outlook.Application, "s", "b", "f", "a@mail.example;"))
             Assert.Empty(Directory.GetFiles(lv_Sent).Except(lv_Before))
