@@ -211,7 +211,8 @@ Partial Public Module RLCloudAPILib
 
             Dim words As String()
             lstRetValText = New List(Of List(Of String))
-            If IO.File.Exists(myFolderAndFile) Then
+            'A failed download leaves no manifest to read, even where an older one is on disk
+            If Not strMsg.Contains("Error") AndAlso IO.File.Exists(myFolderAndFile) Then
 
                 For Each readText As String In IO.File.ReadLines(myFolderAndFile)
                     words = readText.Split(",")

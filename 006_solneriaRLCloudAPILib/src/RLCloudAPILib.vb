@@ -67,7 +67,7 @@ Partial Public Module RLCloudAPILib
                     Using azCloudClient As New AzCloudClient(m_SOLNERIAServerOptions_ConnString)
                         Using azContainer As AzCloudContainer = azCloudClient.GetContainer(m_SOLNERIAServerOptions_Container)
                             Using azCloudAppendBlob As AzCloudAppendBlob = azContainer.GetAppendBlob(pv_strAppendBlob)
-                                If azCloudAppendBlob.ExistsOnServer Then azCloudAppendBlob.Download(pv_LocalPathAndFile)
+                                If azCloudAppendBlob.ExistsOnServer Then azCloudAppendBlob.Download(pv_LocalPathAndFile) Else strRetMsg = "Error in CloudDownload blob does not exist- " & pv_strAppendBlob
 
                             End Using
                         End Using
@@ -88,7 +88,7 @@ Partial Public Module RLCloudAPILib
                     Using azCloudClient As New AzCloudClient(m_SOLNERIAServerOptions_ConnString)
                         Using azContainer As AzCloudContainer = azCloudClient.GetContainer(m_SOLNERIAServerOptions_Container)
                             Using azCloudAppendBlob As AzCloudAppendBlob = azContainer.GetAppendBlob(pv_strAppendBlob)
-                                If Not azCloudAppendBlob.ExistsOnServer Then azCloudAppendBlob.Upload(pv_LocalPathAndFile)
+                                If Not azCloudAppendBlob.ExistsOnServer Then azCloudAppendBlob.Upload(pv_LocalPathAndFile) Else strRetMsg = "Error in CloudUpload blob already exists- " & pv_strAppendBlob
 
                             End Using
                         End Using

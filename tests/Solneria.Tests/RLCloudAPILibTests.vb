@@ -248,9 +248,8 @@ Public Class RLCloudAPILibTests
             Assert.Equal("Success", myUtil.GetCloudLog(myBlob, myLocal))
             m_Api.CloudDelete(myBlob)
             File.WriteAllText(myLocal, "stale")
-            Assert.Equal("Invalid file size- 5", myUtil.GetCloudLog(myBlob, myLocal))
-            Assert.StartsWith("Error in GetCloudLog- ", myUtil.GetCloudLog(myBlob, Path.Combine(myFolder, "none.txt")))
-            Assert.Empty(myBoxes.Texts)
+            Assert.Equal("Error in CloudDownload blob does not exist- " & myBlob, myUtil.GetCloudLog(myBlob, myLocal))
+            Assert.Equal({": Error downloading " & myBlob}, myBoxes.Texts)
         Finally
             myBoxes.Dispose()
             Registry.CurrentUser.DeleteSubKeyTree(RegKeyPCInput, False)
