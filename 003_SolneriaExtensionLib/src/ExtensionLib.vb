@@ -1069,9 +1069,9 @@ Public Module ExtensionLib
       'Deleted rows add clutter, so we exclude them by default.
       'Note: If we change our purge strategy then we will need to change this method.
       dtTemp = pv_DataTable1.Clone
-      dtTemp.Merge(pv_DataTable1, pv_boolExcludeDeletedRows)
-      dtTemp.Merge(pv_DataTable2, pv_boolExcludeDeletedRows)
-      Dim dvOut As New DataView(dtTemp, "", xColumnNamesPK(pv_DataTable1), DataViewRowState.CurrentRows)
+      dtTemp.Merge(pv_DataTable1)
+      dtTemp.Merge(pv_DataTable2)
+      Dim dvOut As New DataView(dtTemp, "", xColumnNamesPK(pv_DataTable1), If(pv_boolExcludeDeletedRows, DataViewRowState.CurrentRows, DataViewRowState.CurrentRows Or DataViewRowState.Deleted))
       xToTableMerge = dvOut.ToTable
       xToTableMerge.TableName = pv_strNewTableName
     Catch ex As Exception
