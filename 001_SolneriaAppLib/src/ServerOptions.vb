@@ -1055,6 +1055,7 @@ Public Class ServerOptions
             With objMailItem
                 .Save()
                 .Subject = pv_Subject
+                .SentOnBehalfOfName = pv_From
                 If pv_BodyIsHtml Then .HTMLBody = pv_Body Else .Body = pv_Body
                 strRecipients = pv_To.Split(";"c)
                 For Each strRecipient In strRecipients

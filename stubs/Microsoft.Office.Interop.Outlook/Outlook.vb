@@ -1,8 +1,9 @@
 ' STAND-IN for Microsoft.Office.Interop.Outlook (Outlook is a host program these machines lack).
 ' Only the members ServerOptions.SendOutlookEmail calls. MailItem.Send writes the message as a text
 ' file into the folder <temp path>/OutlookStandIn/Sent (file name: time stamp and a GUID, ".txt"):
-' lines "To: ", "Subject: ", "BodyFormat: ", one "Attachment: " per attachment, an empty line, then
-' the body (HTMLBody when BodyFormat is olFormatHTML). ResolveAll is True when no recipient is blank.
+' lines "From: " (SentOnBehalfOfName), "To: ", "Subject: ", "BodyFormat: ", one "Attachment: " per
+' attachment, an empty line, then the body (HTMLBody when BodyFormat is olFormatHTML). ResolveAll is
+' True when no recipient is blank.
 Imports System.IO
 
 Public Enum OlItemType
@@ -45,6 +46,7 @@ End Class
 
 Public Class MailItem
     Public Subject As String
+    Public SentOnBehalfOfName As String
     Public Body As String
     Public HTMLBody As String
     Public BodyFormat As OlBodyFormat
@@ -59,6 +61,7 @@ Public Class MailItem
         Dim strFolderpath As String = Path.Combine(Path.GetTempPath(), "OutlookStandIn", "Sent")
         Directory.CreateDirectory(strFolderpath)
         Dim lines As New List(Of String) From {
+            "From: " & SentOnBehalfOfName,
             "To: " & String.Join(";", Recipients.Names),
             "Subject: " & Subject,
             "BodyFormat: " & BodyFormat.ToString}

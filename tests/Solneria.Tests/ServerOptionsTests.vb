@@ -190,7 +190,7 @@ Public Class ServerOptionsTests
             File.WriteAllText(lv_Attach, "pdf")
             ServerOptions.SendOutlookEmail(New Outlook.Application, "Run report", "All done.", "from@mail.example", "a@mail.example;b@mail.example", lv_Attach, False)
             Dim lv_New As String = Directory.GetFiles(lv_Sent).Except(lv_Before).Single
-            Assert.Equal({"To: a@mail.example;b@mail.example", "Subject: Run report", "BodyFormat: olFormatPlain", "Attachment: " & lv_Attach, "", "All done."}, File.ReadAllLines(lv_New))
+            Assert.Equal({"From: from@mail.example", "To: a@mail.example;b@mail.example", "Subject: Run report", "BodyFormat: olFormatPlain", "Attachment: " & lv_Attach, "", "All done."}, File.ReadAllLines(lv_New))
             File.Delete(lv_New)
             ' By default the body is HTML and goes out as HTML.
             ServerOptions.SendOutlookEmail(New Outlook.Application, "Run report", "<b>All done.</b>", "from@mail.example", "a@mail.example")
