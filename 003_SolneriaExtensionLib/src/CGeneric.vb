@@ -188,7 +188,7 @@ Public Class CGeneric(Of T As Class)
 
     Dim lv_XmlNode As XmlNode
     Dim lv_XmlDoc As XmlDocument
-    Dim lv_XmlNodeList As XmlNode
+    Dim lv_XmlChildNode As XmlNode
     Dim lv_FldInfo As FieldInfo
 
     Try
@@ -207,13 +207,13 @@ Public Class CGeneric(Of T As Class)
       ' Only direct children of the root element are read. Comment and text nodes carry names like
       ' "#comment" that match no field, and a repeated element overwrites the earlier one.
       ' Example: <Settings><Port>8080</Port></Settings> converts "8080" into a field named port.
-      For Each lv_XmlNodeList In lv_XmlNode
+      For Each lv_XmlChildNode In lv_XmlNode
 
         For Each lv_FldInfo In Me.GetType().GetFields()
 
-          If lv_FldInfo.Name.ToUpper = lv_XmlNodeList.Name.ToUpper Then
+          If lv_FldInfo.Name.ToUpper = lv_XmlChildNode.Name.ToUpper Then
 
-            lv_FldInfo.SetValue(Me, GetObjectValueFromStringForClassMember(lv_FldInfo, lv_XmlNodeList.InnerText.ToString))
+            lv_FldInfo.SetValue(Me, GetObjectValueFromStringForClassMember(lv_FldInfo, lv_XmlChildNode.InnerText.ToString))
             Exit For
 
           End If

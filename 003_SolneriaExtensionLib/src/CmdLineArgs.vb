@@ -15,7 +15,7 @@ Public Class CmdLineArgs
   Inherits CGeneric(Of CmdLineArgs)
 
   Public ReadOnly CmdLine As String
-  Public ReadOnly c As String
+  Public ReadOnly DelimitedArgs As String
   Public ReadOnly ArgNames As String
   Public ReadOnly Delim As Char
   Public ReadOnly CmdLineArgsIsOptional As Boolean
@@ -43,7 +43,7 @@ Public Class CmdLineArgs
     Try
 
       ' The empty first element makes the constructor join without spaces, so CmdLine equals the
-      ' delimited string and c receives it. Example: ("1|2", "a|b", "|"c) yields a=1 and b=2.
+      ' delimited string and DelimitedArgs receives it. Example: ("1|2", "a|b", "|"c) yields a=1 and b=2.
       lv_CmdLineArgs = New CmdLineArgs( New String() {"", pv_DelimitedArgs},
                                         pv_DelimitedArgNames,
                                         pv_Delimiter,
@@ -93,19 +93,19 @@ Public Class CmdLineArgs
         End If
       End If
 
-      Me.c = ""
+      Me.DelimitedArgs = ""
       Me.ArgNames = pv_ArgumentNames
       Me.Delim = pv_Delimiter
       Me.CmdLineArgsIsOptional = pv_CmdLineArgsIsOptional
 
       ' Element 1 must hold all values as one token. More than two elements are rejected, and
-      ' fewer leave c empty.
+      ' fewer leave DelimitedArgs empty.
       If pv_CmdLineArgs.Length = 2 Then
-        Me.c = pv_CmdLineArgs(1)
+        Me.DelimitedArgs = pv_CmdLineArgs(1)
       ElseIf pv_CmdLineArgs.Length > 2 Then
         Throw New System.Exception("Invalid cmd line arguments format.  Delimited arguments cannot have spaces.")
       End If
-      Me.CmdLineArgsIsEmpty = String.IsNullOrWhiteSpace(Me.c)
+      Me.CmdLineArgsIsEmpty = String.IsNullOrWhiteSpace(Me.DelimitedArgs)
 
       ' A whitespace-only value counts as empty. Skipping bypasses the count check and gives every
       ' named argument the value "".
@@ -115,7 +115,7 @@ Public Class CmdLineArgs
       End If
 
       lv_ArgNames = Me.ArgNames.Split(New Char() {Me.Delim})
-      lv_ArgVals = Me.c.Split(New Char() {Me.Delim})
+      lv_ArgVals = Me.DelimitedArgs.Split(New Char() {Me.Delim})
 
       Me.ArgsExpected = lv_ArgNames.Length
       Me.ArgsReceived = lv_ArgVals.Length

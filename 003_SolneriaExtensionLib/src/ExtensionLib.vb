@@ -413,14 +413,14 @@ Public Module ExtensionLib
 
       'Create the datatable.
       dt = New DataTable(pv_NewDataTableName)
-      Dim leefields() As PropertyInfo = Nothing
+      Dim properties() As PropertyInfo = Nothing
 
       'Get data from IEnumerable object and add it to the DataTable.
-      For Each ltwo In pv_IEnum
+      For Each item In pv_IEnum
         'add table columns (one time only)
-        If leefields Is Nothing Then
-          leefields = ltwo.GetType().GetProperties()
-          For Each fi As PropertyInfo In leefields
+        If properties Is Nothing Then
+          properties = item.GetType().GetProperties()
+          For Each fi As PropertyInfo In properties
             Dim type As Type = fi.PropertyType
 
 
@@ -435,8 +435,8 @@ Public Module ExtensionLib
 
         'populate the datatable from IEnumerable
         Dim lrow As DataRow = dt.NewRow()
-        For Each efinfo As PropertyInfo In leefields
-          lrow(efinfo.Name) = If(efinfo.GetValue(ltwo, Nothing) Is Nothing, DBNull.Value, efinfo.GetValue(ltwo, Nothing))
+        For Each pinfo As PropertyInfo In properties
+          lrow(pinfo.Name) = If(pinfo.GetValue(item, Nothing) Is Nothing, DBNull.Value, pinfo.GetValue(item, Nothing))
         Next
         dt.Rows.Add(lrow)
       Next
@@ -696,13 +696,13 @@ Public Module ExtensionLib
   Public Sub xOverridePrimaryKey(pv_DataTable As DataTable, pv_strColumnNamesPK As String)
     Dim PK() As DataColumn ' Array to hold Primary Key column.
     Dim arrayPK() As String
-    Dim zz As Integer
+    Dim i As Integer
     Try
       arrayPK = pv_strColumnNamesPK.Split(CChar(","))
       If arrayPK.Length > 0 Then
         ReDim PK(arrayPK.Length - 1)
-        For zz = 0 To arrayPK.Length - 1
-          PK(zz) = pv_DataTable.Columns(arrayPK(zz))
+        For i = 0 To arrayPK.Length - 1
+          PK(i) = pv_DataTable.Columns(arrayPK(i))
         Next
         pv_DataTable.PrimaryKey = PK
       End If
