@@ -305,7 +305,7 @@ Public Class CGeneric(Of T As Class)
     Dim lv_String As String = ""
     Dim lv_DidWriteLineForFld As Boolean
     Dim lv_FldInfo As FieldInfo
-    Dim lv_ValueFormat, lv_MemberName, lv_MemberType, lv_MemberValueStr, lv_MemberValueStrParsed As String
+    Dim lv_MemberName, lv_MemberType, lv_MemberValueStr, lv_MemberValueStrParsed As String
 
     Try
 
@@ -318,8 +318,6 @@ Public Class CGeneric(Of T As Class)
         lv_String &= Common.ValuesInfoSeparator & Environment.NewLine
       End If
 
-
-      lv_ValueFormat = If(pv_UseValuesFormatShort, Common.ValuesFormatShort, Common.ValuesFormat)
 
       For Each lv_FldInfo In Me.GetType().GetFields()
 

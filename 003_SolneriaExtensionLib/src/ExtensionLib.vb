@@ -346,7 +346,6 @@ Public Module ExtensionLib
   <Extension()>
   Public Function xToString(pv_Val As Boolean, Optional pv_NullOrEmptyVal As Boolean = False, Optional pv_TrueVal As String = "Y", Optional pv_FalseVal As String = "N") As String
     Dim boolVal As Boolean
-    Dim boolStarted As Boolean = True
 
     xToString = ""
     Try
@@ -358,7 +357,7 @@ Public Module ExtensionLib
       'Convert boolVal to a checkbox if required.
       If boolVal = False Then
         xToString = pv_FalseVal
-      ElseIf boolVal = boolStarted Then
+      ElseIf boolVal = True Then
         xToString = pv_TrueVal
       End If
     Catch ex As Exception
@@ -811,8 +810,6 @@ Public Module ExtensionLib
   <Extension()>
   Public Function xLogRows(pv_DataTable As DataTable, Optional pv_boolShowRowState As Boolean = False) As String
     xLogRows = ""
-    Dim strFormattedColumns As String
-    Dim strMaxLength As String
     Dim intMaxLength As Integer
     Dim strValue As String
     Dim intValueLength As Integer
@@ -827,8 +824,7 @@ Public Module ExtensionLib
       Using dt As DataTable = pv_DataTable.Copy
         strFmt = ""
         For Each dc In dt.Columns
-          strMaxLength = dc.ColumnName.Length
-          intMaxLength = CInt(strMaxLength)
+          intMaxLength = dc.ColumnName.Length
           Select Case Type.GetTypeCode(dc.DataType)
             Case TypeCode.Char, TypeCode.String
               'Iterate through every column value to get the MaxLength specs and set the nezy column property.
