@@ -387,25 +387,25 @@ Public Class AzCloudContainer : Implements IDisposable
     End Function
     '=================================================================================================================================================================
     Public Function DirListDetails(Optional pv_Folderpath As String = Nothing, Optional pv_FilePrefixes As String() = Nothing) As List(Of BlockBlobInfo)
-        Dim myBlobStatss As List(Of BlockBlobInfo) = Nothing
+        Dim myBlobInfos As List(Of BlockBlobInfo) = Nothing
         Try
-            myBlobStatss = New List(Of BlockBlobInfo)
+            myBlobInfos = New List(Of BlockBlobInfo)
             For Each myItem In ListBlobsFlat(pv_Folderpath, pv_FilePrefixes)
                 Dim myBlob As CloudBlob = CType(myItem, CloudBlob)
                 ' The listed item is used only for its name. The details come from a new
                 ' AzCloudBlockBlob (or AzCloudAppendBlob) built for that name, in listing order.
                 If TypeOf myBlob Is CloudAppendBlob Then
-                    myBlobStatss.Add(GetAppendBlob(myBlob.Name).BlockBlobInfo)
+                    myBlobInfos.Add(GetAppendBlob(myBlob.Name).BlockBlobInfo)
                     Continue For
                 End If
                 Dim myBlockBlob As AzCloudBlockBlob = GetBlockBlob(myBlob.Name)
-                myBlobStatss.Add(myBlockBlob.BlockBlobInfo)
+                myBlobInfos.Add(myBlockBlob.BlockBlobInfo)
             Next
         Catch ex As Exception
             ex.Data.Add("Container", _ContainerName)
             Throw New Exception(xGetExceptionInfo(ex, ""))
         End Try
-        Return myBlobStatss
+        Return myBlobInfos
     End Function
     '=================================================================================================================================================================
     Public Function FileExists(pv_RemoteFilepath As String)
