@@ -182,20 +182,17 @@ Public Module iFormInterface
         Public Sub PerformLongOperation(ByVal ct As CancellationToken)
             'Sub to reach the continuous processes
             Try
-                'confirm the subscription of all subscribers
-                If True Then
-                    ' Handlers run one after another on the UI thread, and with no subscribers
-                    ' this does nothing. An Async Sub handler returns at its first Await; it is
-                    ' counted in m_Handlers until it ends.
-                    m_Handlers = New HandlersContext(SynchronizationContext.Current)
-                    SynchronizationContext.SetSynchronizationContext(m_Handlers)
-                    Try
-                        RaiseEvent iPerformLongOperation(ct)
-                    Finally
-                        SynchronizationContext.SetSynchronizationContext(m_Handlers.Inner)
-                        m_Handlers.OperationCompleted()
-                    End Try
-                End If
+                ' Handlers run one after another on the UI thread, and with no subscribers
+                ' this does nothing. An Async Sub handler returns at its first Await; it is
+                ' counted in m_Handlers until it ends.
+                m_Handlers = New HandlersContext(SynchronizationContext.Current)
+                SynchronizationContext.SetSynchronizationContext(m_Handlers)
+                Try
+                    RaiseEvent iPerformLongOperation(ct)
+                Finally
+                    SynchronizationContext.SetSynchronizationContext(m_Handlers.Inner)
+                    m_Handlers.OperationCompleted()
+                End Try
 
             Catch ex As Exception
                 ' Only exceptions thrown before a handler's first Await reach this Catch.
