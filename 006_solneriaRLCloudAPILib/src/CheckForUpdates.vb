@@ -8,20 +8,17 @@ Partial Public Module RLCloudAPILib
         Public Class clsCheckForUpdateResults
             Public ReadOnly Property Result_Success() As String
                 Get
-                    Dim strRetVal As String = "Success"
-                    Return strRetVal
+                    Return "Success"
                 End Get
             End Property
             Public ReadOnly Property Result_Cancelled() As String
                 Get
-                    Dim strRetVal As String = "Cancelled"
-                    Return strRetVal
+                    Return "Cancelled"
                 End Get
             End Property
             Public ReadOnly Property Result_Error() As String
                 Get
-                    Dim strRetVal As String = "Error"
-                    Return strRetVal
+                    Return "Error"
                 End Get
             End Property
 
@@ -116,9 +113,6 @@ Partial Public Module RLCloudAPILib
                 End If
 
                 '--------------------------------------------
-                Dim mylstEnabledClients As New List(Of String)
-
-                Dim myStrValue As String = ""
                 Dim myRegValueKey As Object = Db_ExpayRegistry("GetSetting", "DB Path_Current", "")
                 Dim myAppendBlobRoot As String = "CurrentAppVersion"
                 Dim myManifestClients As New List(Of List(Of String))
@@ -183,31 +177,31 @@ Partial Public Module RLCloudAPILib
             Dim lstRetValText As List(Of List(Of String))
             Dim lstRetVal As New List(Of List(Of String))
 
-            Dim m_lstTextToSend As New List(Of String)
-            Dim myFolder As String = "C:\RLINSTALL\RLControlPanel"
+            Dim lstTextToSend As New List(Of String)
+            Dim myFolder As String = m_PGMRLCONTROLPANEL
             Dim myFile As String = "RLAppClientManifest.txt"
             Dim myFolderAndFile As String = myFolder & "\" & myFile
 
-            m_lstTextToSend.Clear()
-            m_lstTextToSend.Add("Downloading beta app client manifest- " & myFolderAndFile)
-            FormatDGV(pv_dt, m_lstTextToSend, m_bmpStatus_Blank, pv_dgv)
+            lstTextToSend.Clear()
+            lstTextToSend.Add("Downloading beta app client manifest- " & myFolderAndFile)
+            FormatDGV(pv_dt, lstTextToSend, m_bmpStatus_Blank, pv_dgv)
             Dim strMsg As String = ""
             strMsg = myRLCloudLibAPI.CloudDownload("BetaAppVersion\RLAppClientManifest.txt", myFolderAndFile)
 
 
             If strMsg.Contains("Error") Then
-                m_lstTextToSend.Clear()
-                m_lstTextToSend.Add("Error downloading beta app client manifest- " & myFolderAndFile)
-                FormatDGV(pv_dt, m_lstTextToSend, m_bmpStatus_Failure, pv_dgv)
+                lstTextToSend.Clear()
+                lstTextToSend.Add("Error downloading beta app client manifest- " & myFolderAndFile)
+                FormatDGV(pv_dt, lstTextToSend, m_bmpStatus_Failure, pv_dgv)
             Else
-                m_lstTextToSend.Clear()
-                m_lstTextToSend.Add("Beta app client manifest download successful- " & myFolderAndFile)
-                FormatDGV(pv_dt, m_lstTextToSend, m_bmpStatus_Success, pv_dgv)
+                lstTextToSend.Clear()
+                lstTextToSend.Add("Beta app client manifest download successful- " & myFolderAndFile)
+                FormatDGV(pv_dt, lstTextToSend, m_bmpStatus_Success, pv_dgv)
             End If
             '-------------------------------
-            m_lstTextToSend.Clear()
-            m_lstTextToSend.Add("Reading manifest")
-            FormatDGV(pv_dt, m_lstTextToSend, m_bmpStatus_Blank, pv_dgv)
+            lstTextToSend.Clear()
+            lstTextToSend.Add("Reading manifest")
+            FormatDGV(pv_dt, lstTextToSend, m_bmpStatus_Blank, pv_dgv)
 
             Dim words As String()
             lstRetValText = New List(Of List(Of String))
@@ -274,27 +268,27 @@ Partial Public Module RLCloudAPILib
             Return True
         End Function
         Private Sub HandleCheckForUpdates_GetAppManifest(pv_AppendBlobRoot As String, pv_dgv As DataGridView, pv_dt As DataTable)
-            Dim m_lstTextToSend As New List(Of String)
-            Dim myFolder As String = "C:\RLINSTALL\RLControlPanel"
+            Dim lstTextToSend As New List(Of String)
+            Dim myFolder As String = m_PGMRLCONTROLPANEL
             Dim myFile As String = "RLAppManifest.txt"
             Dim myFolderAndFile As String = myFolder & "\" & myFile
 
 
-            m_lstTextToSend.Clear()
-            m_lstTextToSend.Add("Downloading " & pv_AppendBlobRoot & " app manifest- " & myFolderAndFile)
-            FormatDGV(pv_dt, m_lstTextToSend, m_bmpStatus_Blank, pv_dgv)
+            lstTextToSend.Clear()
+            lstTextToSend.Add("Downloading " & pv_AppendBlobRoot & " app manifest- " & myFolderAndFile)
+            FormatDGV(pv_dt, lstTextToSend, m_bmpStatus_Blank, pv_dgv)
             Dim strMsg As String = ""
 
             strMsg = myRLCloudLibAPI.CloudDownload(pv_AppendBlobRoot & "\RLAppManifest.txt", myFolderAndFile)
 
             If strMsg.Contains("Error") Then
-                m_lstTextToSend.Clear()
-                m_lstTextToSend.Add("Error downloading " & pv_AppendBlobRoot & " app manifest- " & myFolderAndFile)
-                FormatDGV(pv_dt, m_lstTextToSend, m_bmpStatus_Failure, pv_dgv)
+                lstTextToSend.Clear()
+                lstTextToSend.Add("Error downloading " & pv_AppendBlobRoot & " app manifest- " & myFolderAndFile)
+                FormatDGV(pv_dt, lstTextToSend, m_bmpStatus_Failure, pv_dgv)
             Else
-                m_lstTextToSend.Clear()
-                m_lstTextToSend.Add(pv_AppendBlobRoot & " App manifest download successful- " & myFolderAndFile)
-                FormatDGV(pv_dt, m_lstTextToSend, m_bmpStatus_Success, pv_dgv)
+                lstTextToSend.Clear()
+                lstTextToSend.Add(pv_AppendBlobRoot & " App manifest download successful- " & myFolderAndFile)
+                FormatDGV(pv_dt, lstTextToSend, m_bmpStatus_Success, pv_dgv)
             End If
         End Sub
         Function HandleCheckForUpdates_GetValidClientIds(pv_lstOfManifestClients As List(Of List(Of String)) _
@@ -312,7 +306,7 @@ Partial Public Module RLCloudAPILib
 
             If myExpayDbFiles.Count > 0 Then 'found some expay databases
                 Dim myExpayDbFileClientIds As String = "" ' An extract from myExpayDbFiles.  the clients codes which have expay databases
-                Dim lstExpayDbFiles As New List(Of String)
+                Dim lstExpayDbClientIds As New List(Of String)
                 Dim nPosStart As Integer = 0
                 Dim nPosEnd As Integer = 0
                 Dim strClientId As String = ""
@@ -321,7 +315,7 @@ Partial Public Module RLCloudAPILib
                     nPosStart = strExpayDB.LastIndexOfAny({"\"c, "/"c}) + 1
                     nPosEnd = strExpayDB.LastIndexOf("-")
                     strClientId = strExpayDB.Substring(nPosStart, nPosEnd - nPosStart)
-                    lstExpayDbFiles.Add(strClientId)
+                    lstExpayDbClientIds.Add(strClientId)
                     myExpayDbFileClientIds = myExpayDbFileClientIds & strClientId & ", "
                 Next
                 myExpayDbFileClientIds = myExpayDbFileClientIds.Remove(myExpayDbFileClientIds.Length - 2, 2) 'Take off the last ", "
@@ -333,7 +327,7 @@ Partial Public Module RLCloudAPILib
                 '-------------------------------------------------------------------------------------
                 Dim myEnabledClientIds As String = "" 'list of clients to enhance install parms
                 For Each lstRow In pv_lstOfManifestClients
-                    If lstExpayDbFiles.Contains(lstRow(0)) Then
+                    If lstExpayDbClientIds.Contains(lstRow(0)) Then
                         myEnabledClientIds = myEnabledClientIds & lstRow(0) & ", "
                     End If
                 Next
@@ -362,9 +356,8 @@ Partial Public Module RLCloudAPILib
                                                     , pv_AppendBlobRoot As String _
                                                     ) As Boolean
             Dim rtnVal As Boolean = True 'Default
-            Dim strAppendBlobRoot As String = pv_AppendBlobRoot
             'Get manifest
-            HandleCheckForUpdates_GetAppManifest(strAppendBlobRoot, m_dgv, m_dt)
+            HandleCheckForUpdates_GetAppManifest(pv_AppendBlobRoot, m_dgv, m_dt)
 
             If pv_dgv.Columns.Contains("AppVersion") Then
                 pv_dgv.Columns("AppVersion").Visible = True
@@ -531,8 +524,6 @@ Partial Public Module RLCloudAPILib
             Try
                 'AppVersion and date of file are combined in FormatDGV
                 myInfo = FileVersionInfo.GetVersionInfo(pv_strManifestInfo(0))
-                Dim myDate As Date = IO.File.GetLastWriteTime(pv_strManifestInfo(0))
-                Dim myWarning As String = ""
 
                 If Trim(myInfo.FileVersion) <> Trim(pv_strManifestInfo(1)) Then
                     rtnVal.Add("Warning- Manifest version <> installed version       Manifest Info")
@@ -654,8 +645,7 @@ Partial Public Module RLCloudAPILib
 
         Public ReadOnly Property Result() As String
             Get
-                Dim strRetVal As String = m_Result
-                Return strRetVal
+                Return m_Result
             End Get
         End Property
 

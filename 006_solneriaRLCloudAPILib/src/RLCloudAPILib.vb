@@ -13,7 +13,7 @@ Partial Public Module RLCloudAPILib
         Public Sub New()
 
             m_SOLNERIAServerOptions_ConnString = ServerOptions.GetAzCloudConnStringSolneria()
-            m_SOLNERIAServerOptions_Container = "from-client"
+            m_SOLNERIAServerOptions_Container = ServerOptions.AzCloudContainerFromClient
 
             m_lstOfValidRootPaths.Add("VerifyCloudConnectivity")
             m_lstOfValidRootPaths.Add("CurrentAppVersion")
@@ -218,8 +218,7 @@ Partial Public Module RLCloudAPILib
 
         Public ReadOnly Property lstOfValidRootPaths() As List(Of String)
             Get
-                Dim rtnVal As List(Of String) = m_lstOfValidRootPaths
-                Return rtnVal
+                Return m_lstOfValidRootPaths
             End Get
 
         End Property

@@ -58,14 +58,14 @@ Partial Public Module RLCloudAPILib
                                    ) As String
             'Passed a list of strings that contains the msg to log.  Multiple RichTextBoxes can be passed
             'and each one has a list of text lines
-            Dim m_SysDate As String
-            Dim m_SysTime As String
+            Dim strSysDate As String
+            Dim strSysTime As String
             Dim myDelimiter As String
             Dim strRetMsg As String = ""
             '--------------------------------------------------
 
-            m_SysDate = Now.ToShortDateString
-            m_SysTime = Now.ToShortTimeString
+            strSysDate = Now.ToShortDateString
+            strSysTime = Now.ToShortTimeString
             myDelimiter = "|"
 
             Try
@@ -79,9 +79,9 @@ Partial Public Module RLCloudAPILib
                     myStringBuilder.Append(pv_strAppendBlob)
                     'sysDate  sysTime Client Id Emp Id  Net Doman, UserName, Machine Name, IPAddres , AppVersion, App Path and Log Message
                     myStringBuilder.Append(myDelimiter)
-                    myStringBuilder.Append(m_SysDate)
+                    myStringBuilder.Append(strSysDate)
                     myStringBuilder.Append(myDelimiter)
-                    myStringBuilder.Append(m_SysTime)
+                    myStringBuilder.Append(strSysTime)
                     myStringBuilder.Append(myDelimiter)
                     myStringBuilder.Append(pv_ClientId)
                     myStringBuilder.Append(myDelimiter)
@@ -122,16 +122,13 @@ Partial Public Module RLCloudAPILib
             Return strRetMsg
         End Function
         Public Function HandleAppendCloudLog_FormatMsg(pv_strMessage As String, pv_strCategory As String) As List(Of String)
-            Dim lstRetVal As List(Of String) = Nothing
             Dim LstCloudMessage As New List(Of String)
 
             LstCloudMessage.Add(pv_strMessage)
             LstCloudMessage.Add(pv_strCategory)
             '-----------------
 
-            lstRetVal = LstCloudMessage
-
-            Return lstRetVal
+            Return LstCloudMessage
         End Function
         Public ReadOnly Property LogSchema_Generic() As List(Of List(Of String))
             'Reference this property for the design of the log table
@@ -246,14 +243,14 @@ Partial Public Module RLCloudAPILib
                                                     , pv_strCategory As String) As String
             'Passed a list of strings that contains the msg to log.  Multiple RichTextBoxes can be passed
             'and each one has a list of text lines
-            Dim m_SysDate As String
-            Dim m_SysTime As String
+            Dim strSysDate As String
+            Dim strSysTime As String
             Dim myDelimiter As String
             Dim strRetMsg As String = ""
             '--------------------------------------------------
 
-            m_SysDate = Now.ToShortDateString
-            m_SysTime = Now.ToShortTimeString
+            strSysDate = Now.ToShortDateString
+            strSysTime = Now.ToShortTimeString
             myDelimiter = "|"
 
             Try
@@ -266,9 +263,9 @@ Partial Public Module RLCloudAPILib
                     myStringBuilder.Append(pv_strAppendBlob)
                     'sysDate  sysTime Client Id Emp Id  Net Doman, UserName, Machine Name, IPAddres , AppVersion, App Path and Log Message
                     myStringBuilder.Append(myDelimiter)
-                    myStringBuilder.Append(m_SysDate)
+                    myStringBuilder.Append(strSysDate)
                     myStringBuilder.Append(myDelimiter)
-                    myStringBuilder.Append(m_SysTime)
+                    myStringBuilder.Append(strSysTime)
                     myStringBuilder.Append(myDelimiter)
                     myStringBuilder.Append(pv_ClientId)
                     myStringBuilder.Append(myDelimiter)
@@ -423,7 +420,6 @@ Partial Public Module RLCloudAPILib
 
                 strHostName = System.Net.Dns.GetHostName()
                 Dim myHostEntry = Dns.GetHostEntry(strHostName)
-                Dim myCounter As Integer = 0
 
                 For Each ip As IPAddress In myHostEntry.AddressList
                     If ip.AddressFamily = AddressFamily.InterNetwork Then

@@ -73,11 +73,10 @@ Partial Public Module RLCloudAPILib
         Public Sub ClearLogs()
             'Logs more than 30 days old will be deleted
             If System.IO.Directory.Exists(m_strLogFolder) Then
-                Dim myCreateDate As Date = Nothing
                 For Each AFile As String In IO.Directory.GetFiles(m_strLogFolder)
-                    Dim objWhenModified As TimeSpan = Now.Subtract(
+                    Dim objAge As TimeSpan = Now.Subtract(
                     IO.File.GetCreationTime(AFile))
-                    If objWhenModified.Days > 30 AndAlso AFile.Contains(Environment.UserName) Then IO.File.Delete(AFile)
+                    If objAge.Days > 30 AndAlso AFile.Contains(Environment.UserName) Then IO.File.Delete(AFile)
                 Next
             End If
         End Sub
