@@ -47,15 +47,15 @@ Public Class AppLogStats
     ''' </summary>
     Public ReadOnly Property UnhandledExceptionDetail As String
         Get
-            Dim ls_Var As String = ""
+            Dim ls_Detail As String = ""
             Try
                 If _UnhandledException IsNot Nothing Then
-                    ls_Var = xGetExceptionDetail(UnhandledException)
+                    ls_Detail = xGetExceptionDetail(UnhandledException)
                 End If
             Catch ex As Exception
-                ls_Var = "An error occurred while collecting the app exception detail - " & xGetExceptionDetail(ex)
+                ls_Detail = "An error occurred while collecting the app exception detail - " & xGetExceptionDetail(ex)
             End Try
-            Return ls_Var
+            Return ls_Detail
         End Get
     End Property
 

@@ -63,9 +63,6 @@ Public Class CAppLog
             LoggingOptions = New LoggingOptions(pv_LoggingOptionsType)
             AppLogFile = New AppLogFile(pv_AppInfo, pv_EnvironmentInfo, Stats)
 
-            '// Get global reference.
-            Dim DevelopmentMode As Boolean = LoggingOptions.DeliveryWithAlerts
-
             '// Display log creation output info.
             Call SendMessage("**************************************************")
             Call SendMessage("AppLog created successfully for {0}.", pv_AppInfo.AppName)
@@ -627,7 +624,7 @@ Public Class CAppLog
 
             '// Get the app logs filepath and the remotelog folderpath.
             Dim strLogsFilepath As String = AppLogFile.Filepath
-            Dim strLogsRemoteFolderpath As String = "logs"
+            Dim strLogsRemoteFolderpath As String = ServerOptions.AzCloudFolder_Logs
 
             '// Get the remote log filepath.
             Dim strLogsFilename As String = Path.GetFileName(strLogsFilepath)
