@@ -647,7 +647,6 @@ Public Class CAppLog
 
         '// Declare local constants.
         Dim strDeliveryFolderpath As String
-        Dim strFolderpath As String
         Dim strFilename As String
         Dim strAppLogFilepath As String
         Dim strUpdatedFilepath As String
@@ -674,7 +673,6 @@ Public Class CAppLog
 
                 '// Assign app log filepath.
                 strAppLogFilepath = AppLogFile.Filepath
-                strFolderpath = Path.GetDirectoryName(strAppLogFilepath)
                 strFilename = Path.GetFileName(strAppLogFilepath)
                 strUpdatedFilepath = Path.Combine(strDeliveryFolderpath, strFilename)
 
@@ -693,7 +691,6 @@ Public Class CAppLog
 
                         '// Assign filepath parts.
                         strAppLogFilepath = itmChildLog.Filepath
-                        strFolderpath = Path.GetDirectoryName(strAppLogFilepath)
                         strFilename = Path.GetFileName(strAppLogFilepath)
                         strUpdatedFilepath = Path.Combine(strDeliveryFolderpath, strFilename)
 

@@ -1059,7 +1059,6 @@ Public Module ExtensionLib
   <Extension()>
   Public Function xToTableMerge(pv_DataTable1 As DataTable, pv_DataTable2 As DataTable, pv_strNewTableName As String, pv_boolExcludeDeletedRows As Boolean) As DataTable
     xToTableMerge = Nothing
-    Dim dtOut As DataTable = Nothing
     Dim dtTemp As DataTable = Nothing
     Try
       'Deleted rows add clutter, so we exclude them by default.
@@ -1351,11 +1350,9 @@ Public Module ExtensionLib
   Public Function xItemArrayOriginal(pv_DataRow As DataRow) As Object()
     Dim objOriginalArray() As Object
     Dim intCurrent As Integer
-    Dim rowState As DataRowState
     Try
       ReDim objOriginalArray(pv_DataRow.Table.Columns.Count - 1)
       intCurrent = 0
-      rowState = pv_DataRow.RowState
       For Each dc As DataColumn In pv_DataRow.Table.Columns
         objOriginalArray(intCurrent) = pv_DataRow(dc.ColumnName, DataRowVersion.Original)
         intCurrent += 1
