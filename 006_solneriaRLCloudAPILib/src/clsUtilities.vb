@@ -46,7 +46,6 @@ Partial Public Module RLCloudAPILib
             lstExpayDbFiles = Directory.GetFiles(pv_strRegSetting.ToString, "*-expay.mdb", SearchOption.TopDirectoryOnly).ToList
 
             If lstExpayDbFiles.Count > 0 Then 'found some expay databases
-                Dim myExpayDbFileClientIds As String = "" ' An extract from myExpayDbFiles.  the clients codes which have expay databases
                 Dim lstExpayDbClientIds As New List(Of String)
                 Dim nPosStart As Integer = 0
                 Dim nPosEnd As Integer = 0
@@ -57,9 +56,7 @@ Partial Public Module RLCloudAPILib
                     nPosEnd = strExpayDB.LastIndexOf("-")
                     strClientId = strExpayDB.Substring(nPosStart, nPosEnd - nPosStart)
                     lstExpayDbClientIds.Add(strClientId)
-                    myExpayDbFileClientIds = myExpayDbFileClientIds & strClientId & ", "
                 Next
-                myExpayDbFileClientIds = myExpayDbFileClientIds.Remove(myExpayDbFileClientIds.Length - 2, 2) 'Take off the last ", "
                 '-------------------------------------------------------------------------------------
                 Dim myEnabledClientIds As String = "" 'list of clients to enhance install parms
                 For Each lstRow In pv_lstOfManifestClients
