@@ -357,7 +357,7 @@ Public Module ExtensionLib
       'Convert boolVal to a checkbox if required.
       If boolVal = False Then
         xToString = pv_FalseVal
-      ElseIf boolVal = True Then
+      Else
         xToString = pv_TrueVal
       End If
     Catch ex As Exception
